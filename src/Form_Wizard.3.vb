@@ -50,6 +50,17 @@ Partial Public Class Form_Wizard
         e.Graphics.DrawLine(Schwarz, 0, 0, 0, Height - 0)
         e.Graphics.DrawLine(Schwarz, Width - 1, 0, Width - 1, Height - 0)
     End Sub
+    Private ShownLaeuft As Boolean = False
+    ''' <summary>
+    ''' Mono raises Shown again when the form is made visible while its Shown handler still runs,
+    ''' and Form_Wizard_Shown hides and shows the form; that nested call is passed over.
+    ''' </summary>
+    Protected Overrides Sub OnShown(ByVal e As EventArgs)
+        If ShownLaeuft Then Exit Sub
+        ShownLaeuft = True
+        MyBase.OnShown(e)
+        ShownLaeuft = False
+    End Sub
 #Region "Windows Form Designer generated code"
 #End Region
 

@@ -388,8 +388,23 @@ Module sFTPServer
 
 End Module
 
+Namespace ListViewEmbeddedControls
+
 Friend Class ListViewEx
-    Inherits System.ComponentModel.Component
+    Inherits System.Windows.Forms.ListView
+
+    ''' <summary>
+    ''' A control laid over the cell (column, row). It is a child of the list, so its own events
+    ''' reach the handlers the forms attach.
+    ''' </summary>
+    Private Structure EmbeddedControl
+        Dim Control As Control
+        Dim Column As Integer
+        Dim Row As Integer
+    End Structure
+
+    Private EmbeddedControls As New List(Of EmbeddedControl)
+    Private Const WM_PAINT As Integer = &HF
 
     Public Sub New(ByVal container As IContainer)
         MyClass.New()
@@ -420,13 +435,95 @@ Friend Class ListViewEx
         Me.components = New System.ComponentModel.Container()
     End Sub
 
+    Public Sub AddEmbeddedControl(ByVal nControl As Control, ByVal nColumn As Integer, ByVal nRow As Integer)
+        ' A control moved to another cell is taken off its old one first.
+        RemoveEmbeddedControl(nControl)
+        EmbeddedControls.Add(New EmbeddedControl With {.Control = nControl, .Column = nColumn, .Row = nRow})
+        Me.Controls.Add(nControl)
+        nControl.BringToFront()
+        ' Where the list scrolls through child scroll bars (Mono), their moves place the controls.
+        For Each nBar As Control In Me.Controls
+            If TypeOf nBar Is ScrollBar Then
+                RemoveHandler CType(nBar, ScrollBar).ValueChanged, AddressOf Scrolled
+                AddHandler CType(nBar, ScrollBar).ValueChanged, AddressOf Scrolled
+            End If
+        Next
+        PlaceControls()
+    End Sub
+
+    Public Function GetEmbeddedControl(ByVal nColumn As Integer, ByVal nRow As Integer) As Control
+        For Each ec As EmbeddedControl In EmbeddedControls
+            If ec.Column = nColumn AndAlso ec.Row = nRow Then Return ec.Control
+        Next
+        Return Nothing
+    End Function
+
+    Public Sub RemoveEmbeddedControl(ByVal nControl As Control)
+        For i As Integer = EmbeddedControls.Count - 1 To 0 Step -1
+            If EmbeddedControls(i).Control Is nControl Then
+                EmbeddedControls.RemoveAt(i)
+                Me.Controls.Remove(nControl)
+            End If
+        Next
+    End Sub
+
+    Public Sub RemoveAllEmbeddedControls()
+        For Each ec As EmbeddedControl In EmbeddedControls
+            Me.Controls.Remove(ec.Control)
+        Next
+        EmbeddedControls.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' Puts every embedded control over its cell: the row's bounds, from its left edge plus the
+    ''' widths of the columns before. A row or column that does not exist hides its control.
+    ''' </summary>
+    Private Sub PlaceControls()
+        For Each ec As EmbeddedControl In EmbeddedControls
+            If ec.Row < Items.Count AndAlso ec.Column < Columns.Count Then
+                Dim nRow As Rectangle = Items(ec.Row).Bounds
+                Dim nLeft As Integer = nRow.Left
+                For c As Integer = 0 To ec.Column - 1
+                    nLeft += Columns(c).Width
+                Next
+                Dim nCell As New Rectangle(nLeft, nRow.Top, Columns(ec.Column).Width, nRow.Height)
+                If ec.Control.Bounds <> nCell Then ec.Control.Bounds = nCell
+                ec.Control.Visible = True
+            Else
+                ec.Control.Visible = False
+            End If
+        Next
+    End Sub
+
+    Private Sub Scrolled(sender As Object, e As EventArgs)
+        PlaceControls()
+    End Sub
+
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        If m.Msg = WM_PAINT Then PlaceControls()
+        MyBase.WndProc(m)
+    End Sub
+
+    Protected Overrides Sub OnResize(e As EventArgs)
+        MyBase.OnResize(e)
+        PlaceControls()
+    End Sub
+
+    Protected Overrides Sub OnColumnWidthChanged(e As ColumnWidthChangedEventArgs)
+        MyBase.OnColumnWidthChanged(e)
+        PlaceControls()
+    End Sub
+
 End Class
+
+End Namespace
 
 Module ExtensionMethods
 
     ''' <summary>
     ''' DoubleBuffered is a protected Control property, so it is set through reflection.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Sub DoubleBuffered(ByVal dgv As Windows.Forms.ListView, ByVal setting As Boolean)
         Dim dgvType As Type = dgv.[GetType]()
         Dim pi As System.Reflection.PropertyInfo = dgvType.GetProperty("DoubleBuffered", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
