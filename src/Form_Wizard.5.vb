@@ -445,7 +445,7 @@ Partial Public Class Form_Wizard
                     ' prjtool writes nothing.
                     If File.Exists(PfadTmp & "\Prj.txt") Then File.Delete(PfadTmp & "\Prj.txt")
                     Dim startInfo = New ProcessStartInfo()
-                    startInfo.FileName = """" & Allpl_PathProgram & "\Prg\prjtool.exe" & """"
+                    startInfo.FileName = Allpl_PathProgram & "\Prg\prjtool.exe"
                     ' Quotes are stripped from the name so it cannot break the argument quoting.
                     startInfo.Arguments = """" & ts1.Replace("""", "") & """" & " -getpath " & """" & PfadTmp & "\Prj.txt" & """"
                     startInfo.WindowStyle = ProcessWindowStyle.Hidden
@@ -458,7 +458,7 @@ Partial Public Class Form_Wizard
                     If InhaltFenster(0).Trim = "" Then
                         Debug.Print("Alplan-Prj NEW: " & """" & ts1 & """" & " -create " & Allpl_NameMachine & " -name")
                         startInfo = New ProcessStartInfo()
-                        startInfo.FileName = """" & Allpl_PathProgram & "\Prg\prjtool.exe" & """"
+                        startInfo.FileName = Allpl_PathProgram & "\Prg\prjtool.exe"
                         startInfo.Arguments = """" & ts1.Replace("""", "") & """" & " -create " & Allpl_NameMachine & " -name"
                         startInfo.WindowStyle = ProcessWindowStyle.Hidden
                         prjProcess = Process.Start(startInfo)

@@ -204,7 +204,7 @@ Partial Public Class Form_Wizard
 
                             If File.Exists(PfadTmp & "\Del.txt") Then File.Delete(PfadTmp & "\Del.txt")
 
-                            x = ZipServer.ZipExtractFile(aktFilepath, "", PfadTmp & "\Del.txt".ToLower, "Del.txt".ToLower)
+                            x = ZipServer.ZipExtractFile(aktFilepath, "", PfadTmp & "\Del.txt", "Del.txt".ToLower)
                             If x < 0 Then
                                 FehlerAnzeigen(aktDirName, "Del.txt", "errorZIP")
                             ElseIf x = 0 Then
@@ -339,7 +339,7 @@ Partial Public Class Form_Wizard
                             'Versteckte Dateien
                             If File.Exists(PfadTmp & "\Hide.txt") Then File.Delete(PfadTmp & "\Hide.txt")
 
-                            x = ZipServer.ZipExtractFile(aktFilepath, "", PfadTmp & "\Hide.txt".ToLower, "Hide.txt".ToLower)
+                            x = ZipServer.ZipExtractFile(aktFilepath, "", PfadTmp & "\Hide.txt", "Hide.txt".ToLower)
                             If x < 0 Then
                                 FehlerAnzeigen(aktDirName, "Hide.txt", "errorZIP")
                             ElseIf x = 0 Then

@@ -581,7 +581,7 @@ Module Modul_AllplanPfade
         If File.Exists(nTempDirforBatches & "\user.txt") = False Then  'Nur wenn der file nicht existiert - als falghelfer
             If File.Exists(nAllpl_PathProgram & "\PRG\putuser.exe") Then
                 Dim processStartInfo As ProcessStartInfo = New ProcessStartInfo()
-                processStartInfo.FileName = """" & nAllpl_PathProgram & "\PRG\putuser.exe"""
+                processStartInfo.FileName = nAllpl_PathProgram & "\PRG\putuser.exe"
                 processStartInfo.Arguments = "-o " & ControlChars.Quote & nTempDirforBatches & "\user.txt" & ControlChars.Quote
                 processStartInfo.WindowStyle = ProcessWindowStyle.Hidden
 
