@@ -8,7 +8,7 @@ RUNNER=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools
 dotnet build "$ROOT/tests/syroraBIMeasyWizard.Tests/syroraBIMeasyWizard.Tests.vbproj" -nologo -v q || exit 1
 bash "$ROOT/stubs/cad/setup.sh" "$RUN" >/dev/null || exit 1
 STARTED=0
-if ! { [ -f "$RUN/sshd.pid" ] && kill -0 "$(cat "$RUN/sshd.pid")" 2>/dev/null; }; then
+if ! (echo > /dev/tcp/127.0.0.1/2222) 2>/dev/null; then
     bash "$ROOT/stubs/sftp-server/start.sh" "$RUN" || exit 1
     STARTED=1
 fi
