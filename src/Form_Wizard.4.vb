@@ -293,7 +293,7 @@ Partial Public Class Form_Wizard
             subX1.Text = ""
             subX2 = .SubItems.Add(.Name & "_Path")
             subX2.Tag = Allpl_PathProgram & "\PRG"
-            subX2.Text = PathShorten(Allpl_PathProgram & "\PRG", a3_LV.Columns(2).Width, .SubItems(2).Font, LabelSize, 20)
+            subX2.Text = PathShorten(Allpl_PathProgram & "\PRG", a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
         ' The folder icon carries the full path as its Tag, the same value the tooltip shows.
@@ -319,7 +319,7 @@ Partial Public Class Form_Wizard
             subX1.Text = ""
             subX2 = .SubItems.Add(.Name & "_Path")
             subX2.Tag = Allpl_PathProgramData
-            subX2.Text = PathShorten(Allpl_PathProgramData, a3_LV.Columns(2).Width, subX2.Font, LabelSize, 20)
+            subX2.Text = PathShorten(Allpl_PathProgramData, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
         subAction1 = New PictureBox With {.Tag = subX2.Tag}
@@ -343,7 +343,7 @@ Partial Public Class Form_Wizard
             subX2 = .SubItems.Add(.Name & "_Path")
 
             subX2.Tag = Allpl_PathNet
-            subX2.Text = PathShorten(Allpl_PathNet, a3_LV.Columns(2).Width, subX2.Font, LabelSize, 20)
+            subX2.Text = PathShorten(Allpl_PathNet, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
         subAction1 = New PictureBox With {.Tag = subX2.Tag}
@@ -407,7 +407,7 @@ Partial Public Class Form_Wizard
             subX1.Text = ""
             subX2 = .SubItems.Add(.Name & "_Path")
             subX2.Tag = LG_PRG
-            subX2.Text = PathShorten(LG_PRG, a3_LV.Columns(2).Width, subX2.Font, LabelSize, 20)
+            subX2.Text = PathShorten(LG_PRG, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
 
@@ -435,7 +435,7 @@ Partial Public Class Form_Wizard
             subX1.Text = ""
             subX2 = .SubItems.Add(.Name & "_Path")
             subX2.Tag = LG_DATA
-            subX2.Text = PathShorten(LG_DATA, a3_LV.Columns(2).Width, subX2.Font, LabelSize, 20)
+            subX2.Text = PathShorten(LG_DATA, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
 
@@ -461,7 +461,7 @@ Partial Public Class Form_Wizard
             subX1.Text = ""
             subX2 = .SubItems.Add(.Name & "_Path")
             subX2.Tag = LG_AE
-            subX2.Text = PathShorten(LG_AE, a3_LV.Columns(2).Width, subX2.Font, LabelSize, 20)
+            subX2.Text = PathShorten(LG_AE, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
 
@@ -487,7 +487,7 @@ Partial Public Class Form_Wizard
             subX1.Text = ""
             subX2 = .SubItems.Add(.Name & "_Path")
             subX2.Tag = LG_GAEB
-            subX2.Text = PathShorten(LG_GAEB, a3_LV.Columns(2).Width, subX2.Font, LabelSize, 20)
+            subX2.Text = PathShorten(LG_GAEB, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
 
