@@ -167,14 +167,15 @@ Public Class ServerTests
         Process.Start("chown", "-R bimeasy:bimeasy " & Ordner).WaitForExit()
         sFTPfolder = Ordner
         Dim m As List(Of String) = Nothing
-        Dim w As Form_Wizard = Seite4("K1000", "", m)
+        Dim w As Form_Wizard = Nothing
         Try
+            w = Seite4("K1000", "", m)
             Assert.Contains("nicht zulässig", m.Single)
             Assert.Contains(">= 1.1.0", m.Single)
             Assert.Equal(0, w.a4_LV.Items.Count)
             Assert.False(w.a4_LV.Visible)
         Finally
-            w.Dispose()
+            w?.Dispose()
             Directory.Delete(Ordner, True)
         End Try
     End Sub
