@@ -440,12 +440,13 @@ Friend Class ListViewEx
         RemoveEmbeddedControl(nControl)
         EmbeddedControls.Add(New EmbeddedControl With {.Control = nControl, .Column = nColumn, .Row = nRow})
         Me.Controls.Add(nControl)
-        nControl.BringToFront()
         ' Where the list scrolls through child scroll bars (Mono), their moves place the controls.
-        For Each nBar As Control In Me.Controls
-            If TypeOf nBar Is ScrollBar Then
-                RemoveHandler CType(nBar, ScrollBar).ValueChanged, AddressOf Scrolled
-                AddHandler CType(nBar, ScrollBar).ValueChanged, AddressOf Scrolled
+        ' Mono keeps these bars out of Controls, in its fields h_scroll and v_scroll.
+        For Each nName As String In {"h_scroll", "v_scroll"}
+            Dim nBar As ScrollBar = TryCast(GetType(ListView).GetField(nName, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)?.GetValue(Me), ScrollBar)
+            If nBar IsNot Nothing Then
+                RemoveHandler nBar.ValueChanged, AddressOf Scrolled
+                AddHandler nBar.ValueChanged, AddressOf Scrolled
             End If
         Next
         PlaceControls()
@@ -512,6 +513,18 @@ Friend Class ListViewEx
     Protected Overrides Sub OnColumnWidthChanged(e As ColumnWidthChangedEventArgs)
         MyBase.OnColumnWidthChanged(e)
         PlaceControls()
+    End Sub
+
+    ''' <summary>
+    ''' Mono stacks the list's own item area over controls added while the list was hidden; a
+    ''' layout pass of the shown list puts the controls back on top.
+    ''' </summary>
+    Protected Overrides Sub OnVisibleChanged(e As EventArgs)
+        MyBase.OnVisibleChanged(e)
+        If Visible AndAlso EmbeddedControls.Count > 0 Then
+            BeginUpdate()
+            EndUpdate()
+        End If
     End Sub
 
 End Class
