@@ -719,7 +719,7 @@ Module Modul_AllplanPfade
         End If
     End Function
 
-    Private Sub AllplanWait(nSeconds As Double)
+    Friend Sub AllplanWait(nSeconds As Double)
         ''''''''''''''''''''''''''''''''''''''''''
         ' Abwarten einer zeit
         Dim waitEndTime As DateTime

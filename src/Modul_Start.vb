@@ -180,11 +180,7 @@ Module Modul_Start
     ''' Waits nSeconds while the forms keep answering.
     ''' </summary>
     Public Sub ZeitWarten(ByVal nSeconds As Double)
-        Dim Ende As DateTime = Now.AddSeconds(nSeconds)
-        While Now < Ende
-            Threading.Thread.Sleep(50)
-            Application.DoEvents()
-        End While
+        AllplanWait(nSeconds)
     End Sub
 
     ''' <summary>
