@@ -251,7 +251,6 @@ Public Class Form_Proxy
     Public Sub FormClose_Click(sender As Object, e As EventArgs) Handles FormClose.Click
         On Error Resume Next
         But_Fokus.Focus()
-        Me.Dispose()
         Me.Close()
     End Sub
     Private Sub ALLE_KeyPress(ByVal sender As System.Object,
@@ -402,7 +401,6 @@ Public Class Form_Proxy
     Private Sub But_cancel_Click(sender As Object, e As EventArgs) Handles But_cancel.Click
         On Error Resume Next
         But_Fokus.Focus()
-        Me.Dispose()
         Me.Close()
     End Sub
     ''' <summary>

@@ -54,6 +54,10 @@ Public Class ServerTests
             w.But_fore.PerformClick()
             t.Start()
             w.But_Proxy.PerformClick()
+            ' Mono keeps a window's enabled state in its window system layer; a click on a disabled
+            ' window goes nowhere.
+            Dim XplatUI As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI")
+            Assert.True(CBool(XplatUI.GetMethod("IsEnabled", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public).Invoke(Nothing, {w.Handle})))
             Dim ini As New INIunicode(iniWindows.Pfad)
             Assert.Equal({"2", "127.0.0.1", "1080", "max"}, {"ProxyType", "ProxyHost", "ProxyPort", "ProxyUser"}.Select(Function(k) ini.WertLesen("Settings", k)).ToArray)
         Finally
