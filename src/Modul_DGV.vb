@@ -416,6 +416,12 @@ Friend Class ListViewEx
     Public Sub New()
         MyBase.New()
         Me.InitializeComponent()
+        ' Where the list scrolls through child scroll bars (Mono), their moves place the controls.
+        ' Mono keeps these bars out of Controls, in its fields h_scroll and v_scroll.
+        For Each nName As String In {"h_scroll", "v_scroll"}
+            Dim nBar As ScrollBar = TryCast(GetType(ListView).GetField(nName, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)?.GetValue(Me), ScrollBar)
+            If nBar IsNot Nothing Then AddHandler nBar.ValueChanged, AddressOf Scrolled
+        Next
     End Sub
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
@@ -440,15 +446,6 @@ Friend Class ListViewEx
         RemoveEmbeddedControl(nControl)
         EmbeddedControls.Add(New EmbeddedControl With {.Control = nControl, .Column = nColumn, .Row = nRow})
         Me.Controls.Add(nControl)
-        ' Where the list scrolls through child scroll bars (Mono), their moves place the controls.
-        ' Mono keeps these bars out of Controls, in its fields h_scroll and v_scroll.
-        For Each nName As String In {"h_scroll", "v_scroll"}
-            Dim nBar As ScrollBar = TryCast(GetType(ListView).GetField(nName, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)?.GetValue(Me), ScrollBar)
-            If nBar IsNot Nothing Then
-                RemoveHandler nBar.ValueChanged, AddressOf Scrolled
-                AddHandler nBar.ValueChanged, AddressOf Scrolled
-            End If
-        Next
         PlaceControls()
     End Sub
 
