@@ -50,6 +50,7 @@ Public Class Form_Proxy
         e.Graphics.DrawLine(drawPen, 0, 0, 0, Me.Height)
         e.Graphics.DrawLine(drawPen, Me.Width - 1, 0, Me.Width - 1, Me.Height)
         e.Graphics.DrawLine(drawPen, 0, Me.ClientRectangle.Height - But_cancel.Height - 2 * Rahmen, Me.Width, Me.ClientRectangle.Height - But_cancel.Height - 2 * Rahmen)
+        drawPen.Dispose()
     End Sub
     Private Sub Form_Proxy_Invalidated(sender As Object, e As InvalidateEventArgs) Handles Me.Invalidated
         On Error Resume Next
@@ -256,7 +257,7 @@ Public Class Form_Proxy
     Private Sub ALLE_KeyPress(ByVal sender As System.Object,
          ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Host.KeyPress, User.KeyPress, Password.KeyPress
         On Error Resume Next
-        ' The fields are Multiline, so without this Enter would insert a line break.
+        ' Host and User are Multiline, so without this Enter would insert a line break there.
         Select Case Asc(e.KeyChar)
             Case Keys.Enter 'CR
                 e.Handled = True

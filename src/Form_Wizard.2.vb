@@ -386,7 +386,7 @@ Partial Public Class Form_Wizard
         Me.a3_FC.BorderStyle = System.Windows.Forms.BorderStyle.None
         Me.a3_FC.ForeColor = System.Drawing.Color.Black
         Me.a3_FC.Location = New System.Drawing.Point(0, 0)
-        Me.a3_FC.Multiline = True
+        Me.a3_FC.Multiline = False
         Me.a3_FC.Name = "a3_FC"
         Me.a3_FC.PasswordChar = Global.Microsoft.VisualBasic.ChrW(42)
         Me.a3_FC.Size = New System.Drawing.Size(80, 16)

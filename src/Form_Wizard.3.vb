@@ -49,6 +49,8 @@ Partial Public Class Form_Wizard
         e.Graphics.DrawLine(Schwarz, 0, Height - 1, Width, Height - 1)
         e.Graphics.DrawLine(Schwarz, 0, 0, 0, Height - 0)
         e.Graphics.DrawLine(Schwarz, Width - 1, 0, Width - 1, Height - 0)
+        Rot2.Dispose()
+        Schwarz.Dispose()
     End Sub
     Private ShownLaeuft As Boolean = False
     ''' <summary>

@@ -78,6 +78,13 @@ SplitNeu:
 
             TextSize.Text = Strings.Left(nText, i)
             If TextSize.Width > nWidth Then
+                If LastSpace = 0 Then
+                    ' A word wider than the line has no space to break at: it is cut before the
+                    ' character that overflows (at least one character stays), and a space is put
+                    ' in there for the cut below to drop.
+                    LastSpace = Math.Max(i - 1, 1) + 1
+                    nText = Strings.Left(nText, LastSpace - 1) & " " & Strings.Mid(nText, LastSpace)
+                End If
                 If MultiLineText = "" Then
                     ' LastSpace - 1 ends the line before the last space. The cut below then drops
                     ' that space as well.
@@ -91,6 +98,15 @@ SplitNeu:
                 GoTo SplitNeu
             End If
         Next
+
+        ' What is left after the last break that fitted is the last line.
+        If nText <> "" Then
+            If MultiLineText = "" Then
+                MultiLineText = nText
+            Else
+                MultiLineText = MultiLineText & vbCrLf & nText
+            End If
+        End If
 
         TextToArray = Split(MultiLineText, vbCrLf, -1, CompareMethod.Text)
 

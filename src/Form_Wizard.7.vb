@@ -86,7 +86,9 @@ Partial Public Class Form_Wizard
 
                             .RemoveEmbeddedControl(.GetEmbeddedControl(6, m))
 
-                            If But_Fokus.Tag = "cancel" Then
+                            ' A failed download is handled as a cancel, so no partial archive stays
+                            ' behind to count as downloaded.
+                            If But_Fokus.Tag = "cancel" OrElse Not ok Then
                                 If File.Exists(PfadTmp & "\" & .Items(m).Tag.ToString) Then File.Delete(PfadTmp & "\" & .Items(m).Tag.ToString)
                                 SummeBerechnen()
                                 Sperren(False)
@@ -280,7 +282,7 @@ Partial Public Class Form_Wizard
 
                                             Dim x_Replace As Array = ReplacePath(Path, tmpOrdner, tmpBasis, True)
                                             If x_Replace(0).ToString = "ok" Then
-                                                ZipServer.ZipExtractFile(aktFilepath, "", x_Replace(4).ToString, tmpName)
+                                                If ZipServer.ZipExtractFile(aktFilepath, "", x_Replace(4).ToString, tmpName) < 0 Then FehlerAnzeigen(aktDirName, tmpName, "errorZIP")
                                             End If
 
                                             '--- Struktur ablegen ---
@@ -326,7 +328,9 @@ Partial Public Class Form_Wizard
                                                     myPosi = 1
                                                 End If
 
+                                                Err.Clear()
                                                 File.Copy(PfadTmp & "\" & pathONLY, Allpl_PathNet & "\" & "Std\" & Strings.Left(typORG, 3) & Format(myPosi, "00000") & ".deu", True)
+                                                If Err.Number <> 0 Then FehlerAnzeigen(aktDirName, pathONLY, "error")
                                                 File.Delete(PfadTmp & "\" & pathONLY)
 
                                             End If
@@ -371,9 +375,10 @@ Partial Public Class Form_Wizard
                             End If
 
                             'für deinstall-Paket
-                            SettingNET.WertSchreiben("Group", (Alt_Ordner) & "00", SettingTMP.WertLesen((Alt_Ordner) & "00", "Name", "", 1024))
-                            SettingNET.WertSchreiben((Alt_Ordner) & Alt_Ordner_Vorversion, "Name", SettingTMP.WertLesen((Alt_Ordner) & Alt_Ordner_Vorversion, "Name", "", 1024))
-                            SettingNET.WertSchreiben((Alt_Ordner) & Alt_Ordner_Vorversion, "Version", SettingTMP.WertLesen((Alt_Ordner) & Alt_Ordner_Vorversion, "Version", "", 1024))
+                            Dim IniOK As Boolean = SettingNET.WertSchreiben("Group", (Alt_Ordner) & "00", SettingTMP.WertLesen((Alt_Ordner) & "00", "Name", "", 1024))
+                            IniOK = SettingNET.WertSchreiben((Alt_Ordner) & Alt_Ordner_Vorversion, "Name", SettingTMP.WertLesen((Alt_Ordner) & Alt_Ordner_Vorversion, "Name", "", 1024)) And IniOK
+                            IniOK = SettingNET.WertSchreiben((Alt_Ordner) & Alt_Ordner_Vorversion, "Version", SettingTMP.WertLesen((Alt_Ordner) & Alt_Ordner_Vorversion, "Version", "", 1024)) And IniOK
+                            If Not IniOK Then FehlerAnzeigen(aktDirName, SettingNET.Pfad, "error")
 
                         End If
                     End If

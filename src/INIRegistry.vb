@@ -611,6 +611,7 @@ errorhandler:
                 ' ("System.Byte[]", "System.String[]") for binary and multi-string values.
                 nValues.Add(RegKey.GetValue(sValue).ToString)
             Next
+            RegKey.Close()
             QueryAllValues = True
         End If
         RegKey = Nothing
@@ -658,6 +659,8 @@ errorhandler:
             End If
         Catch ex As Exception
             'Just suppress all exceptions Return empty collection
+        Finally
+            If Not RegKey Is Nothing Then RegKey.Close()
         End Try
         'Return results
         GetAllChildSubKeys = ReturnCollection

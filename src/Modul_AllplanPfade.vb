@@ -408,7 +408,8 @@ Module Modul_AllplanPfade
             ' Wir scheinen Transformationsprobleme zu haben
             If IO.File.Exists (nAllpl_PathProgram & "\PRG\NemAll_AllplanComServer10.dll") Then
                 Dim p64bit As Integer = GetPEArchitecture(nAllpl_PathProgram & "\PRG\NemAll_AllplanComServer10.dll")
-                If p64bit = 64 Then nAllpl_64isBit = True Else nAllpl_64isBit = False
+                ' 0 (header not readable) keeps the default.
+                If p64bit = 64 Then nAllpl_64isBit = True Else If p64bit = 32 Then nAllpl_64isBit = False
             End If
 
             '=============================================================
@@ -512,9 +513,10 @@ Module Modul_AllplanPfade
     Private Function GetPEArchitecture(ByVal pFilePath As String) As Int32
         GetPEArchitecture = 0
         Dim pPeHeader As UInt16 = 0
+        Dim pFileStream As FileStream = Nothing
 
         Try
-            Dim pFileStream As FileStream = New FileStream(pFilePath, FileMode.Open, FileAccess.Read)
+            pFileStream = New FileStream(pFilePath, FileMode.Open, FileAccess.Read)
             Dim pBinareader As BinaryReader = New BinaryReader(pFileStream)
 
             ' 23117 is 0x5A4D, which is the two bytes "MZ" read as a little-endian UInt16. Any
@@ -543,6 +545,9 @@ Module Modul_AllplanPfade
 
         Catch ex As Exception
 
+        Finally
+            ' The DLL is released on every way out, the early returns included.
+            If pFileStream IsNot Nothing Then pFileStream.Close()
         End Try
 
 
@@ -596,16 +601,21 @@ Module Modul_AllplanPfade
                     Dim pPfadListe As ArrayList = New ArrayList()
                     ' Non-empty, trimmed data.cfg lines serve as the prefix list for completing
                     ' drive-only user paths.
+                    ' pDATA is emptied before each read, so a file that cannot be opened or read
+                    ' ends the loop instead of keeping the last line forever.
                     Dim fsPATH As New System.IO.StreamReader(nAllpl_PathPrjDat & "\data.cfg", System.Text.Encoding.Unicode)
+                    pDATA = Nothing
                     pDATA = fsPATH.ReadLine()
                     Do Until pDATA Is Nothing
                         If pDATA.Trim <> "" Then pPfadListe.Add(pDATA.Trim)
+                        pDATA = Nothing
                         pDATA = fsPATH.ReadLine()
                     Loop
                     fsPATH.Close()
 
 
                     Dim fs As New System.IO.StreamReader(nTempDirforBatches & "\user.txt", System.Text.Encoding.Unicode)
+                    pDATA = Nothing
                     pDATA = fs.ReadLine()
                     Do Until pDATA Is Nothing
                         If pDATA.Trim <> "" Then
@@ -698,6 +708,7 @@ Module Modul_AllplanPfade
                                 End If
                             End If
                         End If
+                        pDATA = Nothing
                         pDATA = fs.ReadLine()
                     Loop
                     fs.Close()

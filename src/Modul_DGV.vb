@@ -290,6 +290,8 @@ Module sFTPServer
         Catch ex As Exception
 
         Finally
+            ' The remote file is closed again, whatever the read gave.
+            If nHandle <> "" Then sFTP.CloseHandle(nHandle)
             ' An empty file counts as failure, and nString is only set on success.
             If nStringNew <> "" AndAlso nSuccess = True Then
                 sFTPtoString = True
@@ -341,8 +343,8 @@ Module sFTPServer
     End Function
 
     Private Sub sftp_OnPercentDone(ByVal sender As Object, ByVal args As PercentDoneEventArgs) Handles sFTP.OnPercentDone
-        ' Errors here are swallowed so a UI problem cannot break the transfer. This includes a
-        ' missing cancel box.
+        ' Errors here are swallowed so a UI problem cannot break the transfer. A missing cancel box
+        ' or one without a tag never aborts.
         On Error Resume Next
         If Not IsNothing(ProgressDetail) Then
             Dim nPercentDone As Integer = args.PercentDone
@@ -358,7 +360,7 @@ Module sFTPServer
             ' download.
             Application.DoEvents()
 
-            If CancelButton.Tag.ToString = "cancel" Then
+            If Not IsNothing(CancelButton) AndAlso CStr(CancelButton.Tag) = "cancel" Then
                 sFTP.AbortCurrent = True
             End If
         End If

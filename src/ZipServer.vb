@@ -358,6 +358,7 @@ Module ZipServer
         'Returnwert -2 ist ein allgemeiner Fehler
 
         Dim icsource As ICSharpCode.SharpZipLib.Zip.ZipFile = Nothing
+        Dim fsWrite As FileStream = Nothing
 
         ICSharpCode.SharpZipLib.Zip.ZipConstants.DefaultCodePage = 850
 
@@ -394,7 +395,7 @@ Module ZipServer
                 Directory.CreateDirectory(directoryName)
             End If
 
-            Dim fsWrite As New FileStream(fullZipToPath, FileMode.Create, FileAccess.Write)
+            fsWrite = New FileStream(fullZipToPath, FileMode.Create, FileAccess.Write)
             Dim BytesRead As Integer
             Dim pbCount As Double = 0
             ' Percent per 4096-byte chunk. For example, an entry of 40960 bytes gives 10. A size
@@ -426,6 +427,8 @@ Module ZipServer
                 ZipExtractFileWithProgress = -2
             End If
         Finally
+            ' The output file is closed when the copy fails as well.
+            If fsWrite IsNot Nothing Then fsWrite.Close()
             If icsource IsNot Nothing Then
                 ' Ensure the zip file is closed before returning.
                 icsource.IsStreamOwner = True ' Makes close also shut the underlying stream 
@@ -451,8 +454,11 @@ Module ZipServer
 
         System.Windows.Forms.Application.DoEvents()
 
+        Dim nZipStream As ICSharpCode.SharpZipLib.Zip.ZipOutputStream = Nothing
+        Dim filestream As FileStream = Nothing
+
         Try
-            Dim nZipStream As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(outPathname))
+            nZipStream = New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(outPathname))
 
             ' Compression level 3 on the 0–9 scale trades ratio for speed.
             nZipStream.SetLevel(3)
@@ -469,7 +475,7 @@ Module ZipServer
 
                 System.Windows.Forms.Application.DoEvents()
 
-                Dim filestream As FileStream = File.OpenRead(folderName & "\" & nFileList(i).ToString)
+                filestream = File.OpenRead(folderName & "\" & nFileList(i).ToString)
 
                 ' A zero-length file gives filedata(-1), an empty array. The whole file is held in
                 ' memory.
@@ -493,10 +499,14 @@ Module ZipServer
             nZipStream.Close()
 
         Catch ex As Exception
-
+            ' The open files are released, and the caller learns that the archive is missing or
+            ' incomplete.
+            If filestream IsNot Nothing Then filestream.Close()
+            If nZipStream IsNot Nothing Then nZipStream.Dispose()
+            Throw
+        Finally
+            F_Extract.Close()
         End Try
-
-        F_Extract.Close()
 
     End Sub
 
@@ -515,8 +525,11 @@ Module ZipServer
 
         System.Windows.Forms.Application.DoEvents()
 
+        Dim nZipStream As ICSharpCode.SharpZipLib.Zip.ZipOutputStream = Nothing
+        Dim filestream As Stream = Nothing
+
         Try
-            Dim nZipStream As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(outPathname))
+            nZipStream = New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(outPathname))
 
             nZipStream.SetLevel(3)
             nZipStream.Password = password
@@ -536,7 +549,7 @@ Module ZipServer
 
                 System.Windows.Forms.Application.DoEvents()
 
-                Dim filestream As Stream = File.OpenRead(folderName & "\" & nFileList(i).ToString)
+                filestream = File.OpenRead(folderName & "\" & nFileList(i).ToString)
 
                 Dim nentry As New ICSharpCode.SharpZipLib.Zip.ZipEntry(Replace(nFileList(i).ToString, "org", "web", 1, -1))
 
@@ -581,10 +594,14 @@ Module ZipServer
             nZipStream.Close()
 
         Catch ex As Exception
-
+            ' The open files are released, and the caller learns that the archive is missing or
+            ' incomplete.
+            If filestream IsNot Nothing Then filestream.Close()
+            If nZipStream IsNot Nothing Then nZipStream.Dispose()
+            Throw
+        Finally
+            F_Extract.Close()
         End Try
-
-        F_Extract.Close()
 
     End Sub
 

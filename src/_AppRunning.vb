@@ -86,6 +86,11 @@ Module _AppRunning
                 If bDataReady Then
                     Try
                         If (nWindowHandle > -1) Then nWindowHandle = CType(app.MainWindowHandle, Integer)
+                        ' Outputs are set before the action, while the process can still be read,
+                        ' and stay unchanged when nothing matches.
+                        nTitle = app.MainWindowTitle
+                        nPath = app.MainModule.FileName
+                        nProcessID = app.Id
                         If nAction = eActionState.DoActivate Then
                             AppActivate(app.MainWindowTitle)
                         ElseIf nAction = eActionState.DoClose Then
@@ -93,11 +98,6 @@ Module _AppRunning
                         ElseIf nAction = eActionState.DoKill Then
                             app.Kill()
                         End If
-                        ' Outputs are set after the action, and stay unchanged when nothing
-                        ' matches.
-                        nTitle = app.MainWindowTitle
-                        nPath = app.MainModule.FileName
-                        nProcessID = app.Id
                         bResult = True
                         Exit For
                     Catch er As Exception

@@ -39,6 +39,7 @@ Namespace Chilkat
         Private Host As String = ""
         Private Port As Integer = 22
         Private OpenFiles As New Dictionary(Of String, Stream)
+        Private HandleCount As Integer = 0
 
         ''' <summary>
         ''' Starts the log of one method call. False (and a log line) while the component is locked.
@@ -171,7 +172,8 @@ Namespace Chilkat
             End If
             Try
                 If access <> "readOnly" Then Throw New NotSupportedException("Only readOnly access is replaced.")
-                Dim handle As String = "h" & (OpenFiles.Count + 1)
+                HandleCount += 1
+                Dim handle As String = "h" & HandleCount
                 OpenFiles(handle) = Client.OpenRead(remoteFilePath)
                 Log(remoteFilePath & ": handle " & handle)
                 Done(True)
@@ -212,6 +214,24 @@ Namespace Chilkat
                 Log(ex.Message)
                 Done(False)
                 Return Nothing
+            End Try
+        End Function
+
+        Public Function CloseHandle(ByVal handle As String) As Boolean
+            If Not Begin("CloseHandle") Then Return Done(False)
+            Dim remote As Stream = Nothing
+            If handle Is Nothing OrElse Not OpenFiles.TryGetValue(handle, remote) Then
+                Log("Unknown handle " & handle)
+                Return Done(False)
+            End If
+            OpenFiles.Remove(handle)
+            Try
+                remote.Dispose()
+                Log("handle " & handle & " closed")
+                Return Done(True)
+            Catch ex As Exception
+                Log(ex.Message)
+                Return Done(False)
             End Try
         End Function
 

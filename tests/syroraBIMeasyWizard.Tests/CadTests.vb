@@ -186,6 +186,8 @@ Public Class CadTests
                 Assert.True(Enumerable.Range(12, 4).All(Function(r) w.a3_LV.Items(r).SubItems(2).Text = ""))
             Next
             Assert.Equal("", iniWindows.WertLesen("Settings", "LicenseID", "", 1024))
+            Assert.True(Maskiert(w.a3_FC))
+            Assert.False(Maskiert(w.a3_SN))
             Aufruf(w.PWDview, "OnMouseEnter", EventArgs.Empty)
             Assert.Equal(ChrW(0), w.a3_FC.PasswordChar)
             Aufruf(w.PWDview, "OnMouseLeave", EventArgs.Empty)

@@ -88,6 +88,25 @@ Public Class InstallTests
     End Sub
 
     <Fact>
+    Public Sub J11_NichtGeschriebeneDateienStehenInDerFehlerliste()
+        Dim w As Form_Wizard = Seite4("K1000", "web0101")
+        Dim Etc As String = Allpl_PathProgramData & "/ETC/BIMeasy"
+        Try
+            ' Folders stand where the package's file and the version file are to be written.
+            Directory.CreateDirectory(Etc & "/regeln.txt")
+            Directory.CreateDirectory(Etc & ".2024")
+            Assert.Empty(Installieren(w))
+            Dim Fehler As String() = w.A5_error.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text).ToArray
+            Assert.Equal(2, Fehler.Length)
+            Assert.EndsWith("regeln.txt", Fehler(0))
+            Assert.EndsWith("BIMeasy.2024", Fehler(1))
+        Finally
+            Directory.Delete(Etc & ".2024")
+            w.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J11_StoppHaeltZwischenDenDateienUndBietetKopierenWiederAn()
         Dim w As Form_Wizard = Seite4("K1000", "web2102")
         Try

@@ -38,6 +38,11 @@ Public Class OfferedCodeTests
         Assert.Equal(1L, ZipExtract(Archiv, "", Ziel))
         Assert.Equal("Inhalt", File.ReadAllText(Path.Combine(Ziel, "web", "a.txt")))
         Assert.False(File.Exists(Path.Combine(tmp, "aus", "boese.txt")))
+        ' A missing source file reaches the caller from both ways of building an archive.
+        Dim Liste As New ArrayList From {"org\a.txt", "org\fehlt.txt"}
+        Assert.Throws(Of FileNotFoundException)(Sub() ZipCreate(Archiv, "", Quelle, Liste))
+        Assert.Throws(Of FileNotFoundException)(Sub() ZipCreateWithProgress(Archiv, "", Quelle, Liste))
+        Assert.Empty(Application.OpenForms.OfType(Of Form_Extract))
     End Sub
 
     <Fact>

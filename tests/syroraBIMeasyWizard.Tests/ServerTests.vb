@@ -42,10 +42,12 @@ Public Class ServerTests
         Neu()
         Dim w As Form_Wizard = WizardZeigen()
         Dim t As New Timer With {.Interval = 200}
+        Dim Verdeckt As Boolean = False
         AddHandler t.Tick, Sub()
                                For Each p As Form_Proxy In Application.OpenForms.OfType(Of Form_Proxy).ToList
                                    t.Stop()
                                    p.Radio2.Checked = True
+                                   Verdeckt = Maskiert(p.Password)
                                    p.Host.Text = "127.0.0.1" : p.Port.Text = "1080" : p.User.Text = "max" : p.Password.Text = "geheim"
                                    p.But_cancel.PerformClick()
                                Next
@@ -57,6 +59,7 @@ Public Class ServerTests
             ' Mono keeps a window's enabled state in its window system layer; a click on a disabled
             ' window goes nowhere.
             Dim XplatUI As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI")
+            Assert.True(Verdeckt)
             Assert.True(CBool(XplatUI.GetMethod("IsEnabled", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public).Invoke(Nothing, {w.Handle})))
             Dim ini As New INIunicode(iniWindows.Pfad)
             Assert.Equal({"2", "127.0.0.1", "1080", "max"}, {"ProxyType", "ProxyHost", "ProxyPort", "ProxyUser"}.Select(Function(k) ini.WertLesen("Settings", k)).ToArray)
@@ -218,6 +221,11 @@ Public Class ServerTests
             Assert.Null(w.a4_LV.GetEmbeddedControl(6, 1))
             Assert.False(w.a4_Download.Visible)
             Assert.True(w.But_fore.Enabled)
+            ' With a row bar but no cancel box the download runs to its end.
+            Assert.True(sFTPServer.sFTPconnect(sFTPhost, sFTPport, sFTPuser, sFTPpwd, 0, "", "", "", ""))
+            Assert.True(sFTPServer.sFTPdonwload("web/web0101.zip", PfadTmp & "/ohne.zip", Drawing.Color.Red, w.a4_PBrow, Nothing, Nothing))
+            sFTPServer.sFTPdisconnect()
+            Assert.Equal(File.ReadAllBytes(Web & "web0101.zip"), File.ReadAllBytes(PfadTmp & "/ohne.zip"))
         Finally
             w.Dispose()
         End Try
@@ -244,6 +252,19 @@ Public Class ServerTests
             Assert.Contains("Abort", File.ReadAllText(PfadTmp & "/FTPlog.txt"))
             Assert.Equal("Download starten ...", w.a4_Download.Text)
             Assert.Equal(New FileInfo(Web & "web0101.zip").Length + New FileInfo(Web & "web0102.zip").Length, CLng(w.a4_Summe.Tag))
+            ' The connection drops during the next transfer: the partial archive goes and the
+            ' packages stay to be downloaded.
+            Dim Getrennt As Boolean = False
+            AddHandler w.A4_PBgesamt.Invalidated, Sub()
+                                                      If Getrennt OrElse Not File.Exists(PfadTmp & "/web0101.zip") Then Exit Sub
+                                                      Getrennt = True
+                                                      sFTPServer.sFTPdisconnect()
+                                                  End Sub
+            Assert.Empty(MitMeldungen(Sub() w.a4_Download.PerformClick()))
+            Assert.True(Getrennt)
+            Assert.Empty(Directory.GetFiles(PfadTmp, "web0*.zip"))
+            Assert.Equal("Download starten ...", w.a4_Download.Text)
+            Assert.False(w.But_fore.Enabled)
         Finally
             w.Dispose()
         End Try

@@ -13,6 +13,20 @@ Public Class StartTests
             Assert.Contains(ProgrammName, Text)
             Assert.Contains("Allplan " & ProgrammVersion, Text)
             Assert.DoesNotContain("%", Text)
+            ' A text without a final line break keeps its last line; a word wider than the column
+            ' is cut where it stops fitting. The calls run aside, so that one that never returns
+            ' fails the test instead of holding it.
+            Dim Breite As Integer = TextRenderer.MeasureText("Donau", w.a1_LV.Font).Width
+            Dim Zeilen As String()() = {Nothing, Nothing}
+            Dim Lauf As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+                Sub()
+                    Zeilen(0) = CType(Aufruf(w, "TextToArray", "Kurz", w.a1_LV.Font, Breite), String())
+                    Zeilen(1) = CType(Aufruf(w, "TextToArray", "Donaudampfschifffahrt fuhr", w.a1_LV.Font, Breite), String())
+                End Sub)
+            Assert.True(Lauf.Wait(20000))
+            Assert.Equal({"Kurz"}, Zeilen(0))
+            Assert.Equal("Donaudampfschifffahrtfuhr", String.Join("", Zeilen(1)).Replace(" ", ""))
+            Assert.True(Zeilen(1).Length > 3)
             Assert.True(Allpl_PathProgram <> "" AndAlso Directory.Exists(Allpl_PathProgram & "/Prg"))
         Finally
             w.Dispose()

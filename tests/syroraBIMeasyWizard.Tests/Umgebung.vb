@@ -79,6 +79,22 @@ Module Umgebung
     End Function
 
     ''' <summary>
+    ''' Whether the text box hides what is typed: two texts of the same length then look the same.
+    ''' </summary>
+    Public Function Maskiert(ByVal t As TextBox) As Boolean
+        Dim Bilder As New List(Of String)
+        For Each s As String In {"abcdef", "WXYZ12"}
+            t.Text = s
+            Using b As New Drawing.Bitmap(t.Width, t.Height), m As New MemoryStream
+                t.DrawToBitmap(b, New Drawing.Rectangle(0, 0, t.Width, t.Height))
+                b.Save(m, Drawing.Imaging.ImageFormat.Png)
+                Bilder.Add(Convert.ToBase64String(m.ToArray))
+            End Using
+        Next
+        Return Bilder(0) = Bilder(1)
+    End Function
+
+    ''' <summary>
     ''' A wizard as Sub Main opens it: Load builds the pages, Shown runs the start-up checks.
     ''' </summary>
     Public Function WizardZeigen() As Form_Wizard
