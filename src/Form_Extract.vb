@@ -2,7 +2,7 @@ Public Class Form_Extract
     Private Declare Function apiGetDeviceCaps Lib "gdi32.dll" Alias "GetDeviceCaps" (ByVal hdc As IntPtr, ByVal iIndex As Integer) As Integer
     Const LOGPIXELSX = 88
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub Form_Extract_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Schriftgroesse = 1   'Orinalgröße vorgeben
         ' At 144 dpi this gives 96 / 144 = 0.67, so the 9 pt font shrinks to 6 pt.

@@ -60,7 +60,7 @@ Public Class Form_Proxy
         MyBase.MinimumSize = New Size(480, 300)
         Size = New Size(480, 300)
     End Sub
-    Private Sub Form_Setup_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Form_Proxy_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         On Error Resume Next
         einlesen = True
         FormHeader.Text = "Proxy Server"
@@ -373,7 +373,7 @@ Public Class Form_Proxy
     ''' Moving over the form itself masks the password again, using the '*' set as PasswordChar on
     ''' But_Fokus in the designer.
     ''' </summary>
-    Private Sub Form1_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
+    Private Sub Form_Proxy_MouseMove(sender As Object, e As MouseEventArgs) Handles Me.MouseMove
         On Error Resume Next
         If Password.PasswordChar = But_Fokus.PasswordChar Then
             Return
@@ -468,7 +468,7 @@ Public Class Form_Proxy
             erfolg = sFTPServer.sFTPconnect(sFTPhost, sFTPport, sFTPuser, sFTPpwd, ProxyType, ProxyHost, ProxyPort, ProxyUser, ProxyPassword, FTPuri)
         End If
         If erfolg = True Then
-            erfolg = sFTPServer.sFTPdonwload(sFTPdir() & "web.ini", PfadTmp & "\test.ini", Specialcolor, Nothing, Nothing, Nothing, FTPuri)
+            erfolg = sFTPServer.sFTPdownload(sFTPdir() & "web.ini", PfadTmp & "\test.ini", Specialcolor, Nothing, Nothing, Nothing, FTPuri)
         End If
         ' Disconnect runs whether or not the earlier steps succeeded.
         Debug.Print(sFTPServer.sFTPdisconnect(FTPuri).ToString)

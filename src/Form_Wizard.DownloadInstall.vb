@@ -82,7 +82,7 @@ Partial Public Class Form_Wizard
                             But_Fokus.Tag = "go"
                             ok = False
 
-                            ok = sFTPServer.sFTPdonwload(sFTPdir() & .Items(m).Tag.ToString, PfadTmp & "\" & .Items(m).Tag.ToString, Specialcolor, a4_PBrow, A4_PBgesamt, But_Fokus, Log)
+                            ok = sFTPServer.sFTPdownload(sFTPdir() & .Items(m).Tag.ToString, PfadTmp & "\" & .Items(m).Tag.ToString, Specialcolor, a4_PBrow, A4_PBgesamt, But_Fokus, Log)
 
                             .RemoveEmbeddedControl(.GetEmbeddedControl(6, m))
 

@@ -495,7 +495,7 @@ SplitNeu:
 
         If err Then
             err = False
-            err = sFTPdonwload(sFTPdir() & "web.ini", PfadTmp & "\web.ini",
+            err = sFTPdownload(sFTPdir() & "web.ini", PfadTmp & "\web.ini",
                                 Specialcolor, Nothing, Nothing, Nothing, "")
         End If
 

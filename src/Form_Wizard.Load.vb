@@ -1,9 +1,9 @@
 Partial Public Class Form_Wizard
     Inherits Form
 
-#Region "Form_Setup"
+#Region "Form_Wizard_Load"
 
-    Private Sub Form_Setup_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub Form_Wizard_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         ' Any statement that raises is skipped and loading continues, so a failing step leaves
         ' that control with its designer values instead of stopping the wizard.

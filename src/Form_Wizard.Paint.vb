@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports System.Drawing.Drawing2D
-Imports ChilkatDotNet4
+Imports Chilkat
 Imports System.Security.Permissions
 Imports syrora.BIMeasy.Wizard.ListViewEmbeddedControls
 Imports System.Net.Mail

@@ -1,5 +1,5 @@
 ' Replacement of the commercial SFTP component Chilkat.SFtp (assembly ChilkatDotNet4), written from
-' the wizard's calls in Modul_DGV.vb (Module sFTPServer). It has only the members the wizard uses and
+' the wizard's calls in sFTPServer.vb. It has only the members the wizard uses and
 ' hands the work on to SSH.NET (Renci.SshNet). UnlockComponent stays the component's licence check:
 ' it refuses unless a test's own call set the Shared flag Unlocked.
 Imports Renci.SshNet

@@ -223,7 +223,7 @@ Public Class ServerTests
             Assert.True(w.But_fore.Enabled)
             ' With a row bar but no cancel box the download runs to its end.
             Assert.True(sFTPServer.sFTPconnect(sFTPhost, sFTPport, sFTPuser, sFTPpwd, 0, "", "", "", ""))
-            Assert.True(sFTPServer.sFTPdonwload("web/web0101.zip", PfadTmp & "/ohne.zip", Drawing.Color.Red, w.a4_PBrow, Nothing, Nothing))
+            Assert.True(sFTPServer.sFTPdownload("web/web0101.zip", PfadTmp & "/ohne.zip", Drawing.Color.Red, w.a4_PBrow, Nothing, Nothing))
             sFTPServer.sFTPdisconnect()
             Assert.Equal(File.ReadAllBytes(Web & "web0101.zip"), File.ReadAllBytes(PfadTmp & "/ohne.zip"))
         Finally

@@ -182,7 +182,7 @@ Module sFTPServer
 
     End Function
 
-    Public Function sFTPdonwload(ByVal RemoteFilePath As String, ByVal LocalFilePath As String, ByVal nProgressColor As Color, ByVal nProgressDetail As ProgressBarEX, ByVal nProgressAll As ProgressBarEX, ByVal nCancelButton As TextBox, Optional ByVal nLogFile As String = "") As Boolean
+    Public Function sFTPdownload(ByVal RemoteFilePath As String, ByVal LocalFilePath As String, ByVal nProgressColor As Color, ByVal nProgressDetail As ProgressBarEX, ByVal nProgressAll As ProgressBarEX, ByVal nCancelButton As TextBox, Optional ByVal nLogFile As String = "") As Boolean
         nSuccess = False
 
         Try
@@ -234,7 +234,7 @@ Module sFTPServer
 
         Finally
 
-            sFTPdonwload = nSuccess
+            sFTPdownload = nSuccess
 
             If nLogFile.Trim <> "" Then
                 txt_WriteAll(nLogFile, sFTPlog(sFTP.LastErrorText), True, True)
@@ -536,10 +536,9 @@ Module ExtensionMethods
     ''' DoubleBuffered is a protected Control property, so it is set through reflection.
     ''' </summary>
     <System.Runtime.CompilerServices.Extension()>
-    Public Sub DoubleBuffered(ByVal dgv As Windows.Forms.ListView, ByVal setting As Boolean)
-        Dim dgvType As Type = dgv.[GetType]()
-        Dim pi As System.Reflection.PropertyInfo = dgvType.GetProperty("DoubleBuffered", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-        pi.SetValue(dgv, setting, Nothing)
+    Public Sub DoubleBuffered(ByVal nListView As Windows.Forms.ListView, ByVal setting As Boolean)
+        Dim pi As System.Reflection.PropertyInfo = nListView.[GetType]().GetProperty("DoubleBuffered", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        pi.SetValue(nListView, setting, Nothing)
     End Sub
 
 End Module
