@@ -28,11 +28,11 @@ Public Class Form_Proxy
         On Error Resume Next
         Dim appgraphics As Graphics = Me.CreateGraphics
         Dim hdc As IntPtr = appgraphics.GetHdc
-        Dim appHWND As Int32 = apiGetDeviceCaps(hdc, LOGPIXELSX)
+        Dim aufloesungx As Int32 = apiGetDeviceCaps(hdc, LOGPIXELSX)
         ' The HDC must be released before the Graphics object is disposed.
         appgraphics.ReleaseHdc(hdc)
         appgraphics.Dispose()
-        Return (appHWND)
+        Return (aufloesungx)
     End Function
     Private Declare Function apiGetDeviceCaps Lib "gdi32.dll" _
     Alias "GetDeviceCaps" (ByVal hdc As IntPtr,
@@ -213,10 +213,10 @@ Public Class Form_Proxy
         If nKopf = False Then
             Return
         End If
-        Dim nDif As System.Drawing.Point = Me.PointToScreen(New System.Drawing.Point(e.X, e.Y))
+        Dim nMausPos As System.Drawing.Point = Me.PointToScreen(New System.Drawing.Point(e.X, e.Y))
         ' New location is the start location plus how far the pointer has moved on screen since
         ' MouseDown.
-        MyBase.Location = New System.Drawing.Point((nStartPos.X + nDif.X - nDragPos.X), (nStartPos.Y + nDif.Y - nDragPos.Y))
+        MyBase.Location = New System.Drawing.Point((nStartPos.X + nMausPos.X - nDragPos.X), (nStartPos.Y + nMausPos.Y - nDragPos.Y))
         ' The window is semi-transparent while dragged. MouseUp restores full opacity.
         If MyBase.Opacity <> 0.75 Then
             MyBase.Opacity = 0.75
@@ -268,7 +268,7 @@ Public Class Form_Proxy
         Select Case Asc(e.KeyChar)
             ' Only the digits 0 to 9 and Backspace are accepted. Pasted text does not pass through
             ' KeyPress.
-            Case 48 To 57, Keys.Back 'Zahlen Rücktaste
+            Case Keys.D0 To Keys.D9, Keys.Back 'Zahlen Rücktaste
             Case Else
                 e.Handled = True
         End Select
@@ -410,39 +410,39 @@ Public Class Form_Proxy
     ''' </summary>
     Public Sub check()
         On Error Resume Next
-        Dim red As Boolean = True
+        Dim nurLesen As Boolean = True
         Dim farben As Color = Color.White
         Dim schrift As Color = Color.DarkGray
         Dim panel As Color = Color.DarkGray
         If Radio1.Checked Then
-            red = False
+            nurLesen = False
             schrift = Color.Black
             panel = Color.Silver
             PWDview.BackgroundImage = My.Resources.Res_Icons.PWDview
         ElseIf Radio2.Checked Then
-            red = False
+            nurLesen = False
             schrift = Color.Black
             panel = Color.Silver
             PWDview.BackgroundImage = My.Resources.Res_Icons.PWDview
         Else
             PWDview.BackgroundImage = Nothing
         End If
-        Host.ReadOnly = red
+        Host.ReadOnly = nurLesen
         Host.BackColor = farben
         Host.ForeColor = schrift
         Host_P.BackColor = panel
         Host_L.ForeColor = schrift
-        Port.ReadOnly = red
+        Port.ReadOnly = nurLesen
         Port.BackColor = farben
         Port.ForeColor = schrift
         Port_P.BackColor = panel
         Port_L.ForeColor = schrift
-        User.ReadOnly = red
+        User.ReadOnly = nurLesen
         User.BackColor = farben
         User.ForeColor = schrift
         User_P.BackColor = panel
         User_L.ForeColor = schrift
-        Password.ReadOnly = red
+        Password.ReadOnly = nurLesen
         Password.BackColor = farben
         Password.ForeColor = schrift
         Password_P.BackColor = panel

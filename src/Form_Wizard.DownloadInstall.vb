@@ -143,7 +143,7 @@ Partial Public Class Form_Wizard
         Dim SettingNET As New INIunicode("")
 
         Dim aktPic As PictureBox
-        Dim aktDirName As String
+        Dim aktItemName As String
         Dim tmpName As String
 
         Dim max As Integer
@@ -162,7 +162,7 @@ Partial Public Class Form_Wizard
         a5_Main.maximumValue = max 'Gesamtzahl zu kopierender files
         a5_Main.Tag = 0
 
-        Dim Hinweise As String = vbNewLine
+        Dim AllplanProjekte As String = vbNewLine
 
         With a4_LV
             For m = 0 To .Items.Count - 1
@@ -190,14 +190,14 @@ Partial Public Class Form_Wizard
 
                             Application.DoEvents()
 
-                            aktDirName = .Items(m).Name
+                            aktItemName = .Items(m).Name
                             Dim aktFilepath As String = PfadTmp & "\" & .Items(m).Tag.ToString
 
                             'entpacken
-                            Dim Alt_Ordner As String = Mid(aktDirName, 5, 2)
-                            Dim Alt_Ordner_Vorversion As String = Mid(aktDirName, 7, 2)
-                            Dim x As Long = ZipServer.ZipCheck(aktFilepath, "", PfadTmp)
-                            If x < 0 Then
+                            Dim GruppenNr As String = Mid(aktItemName, 5, 2)
+                            Dim PaketNr As String = Mid(aktItemName, 7, 2)
+                            Dim ZipErgebnis As Long = ZipServer.ZipCheck(aktFilepath, "", PfadTmp)
+                            If ZipErgebnis < 0 Then
                                 MsgBox("Archiv konnte nicht entpackt werden!", MsgBoxStyle.Information Or MsgBoxStyle.MsgBoxSetForeground, "Information")
                                 beenden()
                             End If
@@ -206,13 +206,13 @@ Partial Public Class Form_Wizard
 
                             If File.Exists(PfadTmp & "\Del.txt") Then File.Delete(PfadTmp & "\Del.txt")
 
-                            x = ZipServer.ZipExtractFile(aktFilepath, "", PfadTmp & "\Del.txt", "Del.txt".ToLower)
-                            If x < 0 Then
-                                FehlerAnzeigen(aktDirName, "Del.txt", "errorZIP")
-                            ElseIf x = 0 Then
+                            ZipErgebnis = ZipServer.ZipExtractFile(aktFilepath, "", PfadTmp & "\Del.txt", "Del.txt".ToLower)
+                            If ZipErgebnis < 0 Then
+                                FehlerAnzeigen(aktItemName, "Del.txt", "errorZIP")
+                            ElseIf ZipErgebnis = 0 Then
                                 'nicht vorhanden
                             Else
-                                Dim Replace As New FileOperationAPIWrapper()
+                                Dim Papierkorb As New FileOperationAPIWrapper()
                                 Dim inhalt As String = System.IO.File.ReadAllText(PfadTmp & "\Del.txt", System.Text.Encoding.Default).ToString
                                 Dim lines As String() = Split(inhalt, vbCrLf)
                                 For k As Integer = 0 To UBound(lines)
@@ -220,10 +220,10 @@ Partial Public Class Form_Wizard
 
                                     If Trim(tmp) <> "" Then
                                         If File.Exists(tmp) = True Then
-                                            Replace.MoveToRecycleBin(tmp)
+                                            Papierkorb.MoveToRecycleBin(tmp)
                                             System.Diagnostics.Debug.Print(tmp & ": " & File.Exists(tmp).ToString)
                                         ElseIf Directory.Exists(tmp) = True Then
-                                            Replace.MoveToRecycleBin(tmp)
+                                            Papierkorb.MoveToRecycleBin(tmp)
                                             System.Diagnostics.Debug.Print(tmp & ": " & Directory.Exists(tmp).ToString)
                                         End If
                                     End If
@@ -242,7 +242,7 @@ Partial Public Class Form_Wizard
                                     If StopKopieren Then Exit For
 
                                     tmpName = tmpArray(n).ToString
-                                    Dim Path As String = tmpArray(n).ToString.Replace("/", "\")
+                                    Dim ZipPfad As String = tmpArray(n).ToString.Replace("/", "\")
 
                                     Dim tmpOrdner As String = ""
                                     Dim tmpBasis As String = ""
@@ -251,13 +251,13 @@ Partial Public Class Form_Wizard
                                     a5_Sub.AddValue(CSng(a5_Sub.Tag))
                                     a5_Sub.Refresh()
 
-                                    A5_SubLabel.Text = PathShorten(A5_SubLabel.Tag.ToString & ": " & Path, A5_SubLabel.Width, A5_SubLabel.Font, LabelSize, 20)
+                                    A5_SubLabel.Text = PathShorten(A5_SubLabel.Tag.ToString & ": " & ZipPfad, A5_SubLabel.Width, A5_SubLabel.Font, LabelSize, 20)
                                     A5_SubLabel.Refresh()
                                     Application.DoEvents()
 
-                                    If InStr(Path, "\") > 0 Then
+                                    If InStr(ZipPfad, "\") > 0 Then
                                         'Feststellen, welche Basis
-                                        Dim tmpSplit() As String = Split(Path, "\")
+                                        Dim tmpSplit() As String = Split(ZipPfad, "\")
 
                                         tmpOrdner = tmpSplit(0)
 
@@ -267,9 +267,9 @@ Partial Public Class Form_Wizard
                                         'Prüfungen
                                         If tmpBasis = "%" & tmpOrdner & "%" Then 'entfällt
                                             tmpBasis = ""
-                                        ElseIf Strings.Right(Path, "project1.dat".Length).ToLower = "project1.dat".ToLower OrElse Strings.Right(Path, "project1.uuid".Length).ToLower = "project1.uuid".ToLower Then 'entfällt
+                                        ElseIf Strings.Right(ZipPfad, "project1.dat".Length).ToLower = "project1.dat".ToLower OrElse Strings.Right(ZipPfad, "project1.uuid".Length).ToLower = "project1.uuid".ToLower Then 'entfällt
                                             tmpBasis = ""
-                                        ElseIf Strings.Left(Path, "std\bim00000.".Length).ToLower = "std\bim00000.".ToLower OrElse Strings.Left(Path, "std\ps000000.".Length).ToLower = "std\ps000000.".ToLower Then
+                                        ElseIf Strings.Left(ZipPfad, "std\bim00000.".Length).ToLower = "std\bim00000.".ToLower OrElse Strings.Left(ZipPfad, "std\ps000000.".Length).ToLower = "std\ps000000.".ToLower Then
                                             'Std-Pfad - Temp
                                             tmpBasis = PfadTmp
                                         End If
@@ -278,20 +278,20 @@ Partial Public Class Form_Wizard
                                             'Spezialcheck Allplan
 
                                             'Sammeln, welche Pläne geändert wurden
-                                            AllplanCheck(tmpOrdner, tmpSplit, Hinweise)
+                                            AllplanCheck(tmpOrdner, tmpSplit, AllplanProjekte)
 
-                                            Dim x_Replace As Array = ReplacePath(Path, tmpOrdner, tmpBasis, True)
+                                            Dim x_Replace As Array = ReplacePath(ZipPfad, tmpOrdner, tmpBasis, True)
                                             If x_Replace(0).ToString = "ok" Then
-                                                If ZipServer.ZipExtractFile(aktFilepath, "", x_Replace(4).ToString, tmpName) < 0 Then FehlerAnzeigen(aktDirName, tmpName, "errorZIP")
+                                                If ZipServer.ZipExtractFile(aktFilepath, "", x_Replace(4).ToString, tmpName) < 0 Then FehlerAnzeigen(aktItemName, tmpName, "errorZIP")
                                             End If
 
                                             '--- Struktur ablegen ---
-                                            If Strings.Left(Path, "std\bim00000.".Length).ToLower = "std\bim00000.".ToLower OrElse Strings.Left(Path, "std\ps000000.".Length).ToLower = "std\ps000000.".ToLower Then
+                                            If Strings.Left(ZipPfad, "std\bim00000.".Length).ToLower = "std\bim00000.".ToLower OrElse Strings.Left(ZipPfad, "std\ps000000.".Length).ToLower = "std\ps000000.".ToLower Then
                                                 'Speziellfalls STD Allplan Standardordner -ps*.*-; -bim*.*-
                                                 Dim enc As Encoding = New UnicodeEncoding(False, True)
                                                 Dim content As String = ""
 
-                                                Dim pathONLY As String = Path
+                                                Dim pathONLY As String = ZipPfad
                                                 pathONLY = Strings.Right(pathONLY, pathONLY.Length - 4)
                                                 'Check ini-Typ
                                                 Dim typORG As String = Strings.Left(pathONLY, 8)
@@ -330,7 +330,7 @@ Partial Public Class Form_Wizard
 
                                                 Err.Clear()
                                                 File.Copy(PfadTmp & "\" & pathONLY, Allpl_PathNet & "\" & "Std\" & Strings.Left(typORG, 3) & Format(myPosi, "00000") & ".deu", True)
-                                                If Err.Number <> 0 Then FehlerAnzeigen(aktDirName, pathONLY, "error")
+                                                If Err.Number <> 0 Then FehlerAnzeigen(aktItemName, pathONLY, "error")
                                                 File.Delete(PfadTmp & "\" & pathONLY)
 
                                             End If
@@ -343,10 +343,10 @@ Partial Public Class Form_Wizard
                             'Versteckte Dateien
                             If File.Exists(PfadTmp & "\Hide.txt") Then File.Delete(PfadTmp & "\Hide.txt")
 
-                            x = ZipServer.ZipExtractFile(aktFilepath, "", PfadTmp & "\Hide.txt", "Hide.txt".ToLower)
-                            If x < 0 Then
-                                FehlerAnzeigen(aktDirName, "Hide.txt", "errorZIP")
-                            ElseIf x = 0 Then
+                            ZipErgebnis = ZipServer.ZipExtractFile(aktFilepath, "", PfadTmp & "\Hide.txt", "Hide.txt".ToLower)
+                            If ZipErgebnis < 0 Then
+                                FehlerAnzeigen(aktItemName, "Hide.txt", "errorZIP")
+                            ElseIf ZipErgebnis = 0 Then
                                 'nicht vorhanden
                             Else
                                 Dim myATTRIB As System.IO.FileAttributes
@@ -368,17 +368,17 @@ Partial Public Class Form_Wizard
                             If StopKopieren Then Exit For
 
                             '--- web.ini ablegen ---
-                            If Not CInt(Alt_Ordner) > 19 Then
+                            If Not CInt(GruppenNr) > 19 Then
                                 SettingNET.Pfad = Allpl_PathProgramData & "\ETC\" & ProduktName & "." & ProgrammVersion.ToString
                             Else
                                 SettingNET.Pfad = Allpl_PathNet & "\STD\" & ProduktName & "." & ProgrammVersion.ToString
                             End If
 
                             'für deinstall-Paket
-                            Dim IniOK As Boolean = SettingNET.WertSchreiben("Group", (Alt_Ordner) & "00", SettingTMP.WertLesen((Alt_Ordner) & "00", "Name", "", 1024))
-                            IniOK = SettingNET.WertSchreiben((Alt_Ordner) & Alt_Ordner_Vorversion, "Name", SettingTMP.WertLesen((Alt_Ordner) & Alt_Ordner_Vorversion, "Name", "", 1024)) And IniOK
-                            IniOK = SettingNET.WertSchreiben((Alt_Ordner) & Alt_Ordner_Vorversion, "Version", SettingTMP.WertLesen((Alt_Ordner) & Alt_Ordner_Vorversion, "Version", "", 1024)) And IniOK
-                            If Not IniOK Then FehlerAnzeigen(aktDirName, SettingNET.Pfad, "error")
+                            Dim IniOK As Boolean = SettingNET.WertSchreiben("Group", (GruppenNr) & "00", SettingTMP.WertLesen((GruppenNr) & "00", "Name", "", 1024))
+                            IniOK = SettingNET.WertSchreiben((GruppenNr) & PaketNr, "Name", SettingTMP.WertLesen((GruppenNr) & PaketNr, "Name", "", 1024)) And IniOK
+                            IniOK = SettingNET.WertSchreiben((GruppenNr) & PaketNr, "Version", SettingTMP.WertLesen((GruppenNr) & PaketNr, "Version", "", 1024)) And IniOK
+                            If Not IniOK Then FehlerAnzeigen(aktItemName, SettingNET.Pfad, "error")
 
                         End If
                     End If

@@ -262,7 +262,7 @@ Partial Public Class Form_Wizard
         ' this is 500 - 200 - 16 - 3 - 19 = 262.
         a3_LV.Columns.Add("Pfad", a3_LV.Width - a3_LV.Columns(0).Width - a3_LV.Columns(1).Width - a3_LV.Columns.Count - ScrollWidht, HorizontalAlignment.Left)
 
-        Dim ItemGroupNet As New ListViewGroup("Nemetschek Allplan (" & Allpl_Version & ")", HorizontalAlignment.Left) With {.Name = "Allplan"}
+        Dim ItemGroupAllplan As New ListViewGroup("Nemetschek Allplan (" & Allpl_Version & ")", HorizontalAlignment.Left) With {.Name = "Allplan"}
         Dim ItemGroupLG As New ListViewGroup("syrora ListenGenerator | AttributEditor", HorizontalAlignment.Left) With {.Name = "LG"}
         ' The version is only added to the header when one is known.
         If LG_Version <> "" Then
@@ -270,112 +270,112 @@ Partial Public Class Form_Wizard
         End If
         Dim ItemGroupPro As New ListViewGroup(ProduktName & " Lizenz", HorizontalAlignment.Left) With {.Name = "Lizenz"}
 
-        a3_LV.Groups.Add(ItemGroupNet)
+        a3_LV.Groups.Add(ItemGroupAllplan)
         a3_LV.Groups.Add(ItemGroupLG)
         a3_LV.Groups.Add(ItemGroupPro)
 
         Dim Item As ListViewItem
-        Dim subX1, subX2 As ListViewItem.ListViewSubItem
+        Dim SubIcon, SubPfad As ListViewItem.ListViewSubItem
 
         '----------------------------------------------------- a3_Pan Programmordner
 
         Item = New ListViewItem
         With Item
-            .Group = ItemGroupNet
+            .Group = ItemGroupAllplan
             .Name = "z01"
             .Text = "Programmordner"
             .Tag = ""
             .UseItemStyleForSubItems = False
             ' Sub-item 1 is the icon column and sub-item 2 the path column. The path's Tag keeps
             ' the full path, and its Text is shortened to fit column 2.
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Tag = ""
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
-            subX2.Tag = Allpl_PathProgram & "\PRG"
-            subX2.Text = PathShorten(Allpl_PathProgram & "\PRG", a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Tag = ""
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
+            SubPfad.Tag = Allpl_PathProgram & "\PRG"
+            SubPfad.Text = PathShorten(Allpl_PathProgram & "\PRG", a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
         ' The folder icon carries the full path as its Tag, the same value the tooltip shows.
-        Dim subAction1 As System.Windows.Forms.PictureBox = New PictureBox With {.Tag = subX2.Tag}
-        subAction1.Image = My.Resources.Res_Icons.dir1
+        Dim OrdnerIcon As System.Windows.Forms.PictureBox = New PictureBox With {.Tag = SubPfad.Tag}
+        OrdnerIcon.Image = My.Resources.Res_Icons.dir1
         ' The last two arguments follow the icon column (1) and the item's position in a3_LV (z01
         ' is 0 ... z09 is 8). Inserting or moving a row above shifts these hard-coded positions.
-        a3_LV.AddEmbeddedControl(subAction1, 1, 0)
-        AddHandler subAction1.MouseClick, AddressOf a3_FolderFolder_MouseClick
-        ToolTip1.SetToolTip(subAction1, subX2.Tag.ToString)
+        a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 0)
+        AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+        ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
 
         '----------------------------------------------------- a3_Pan Datenordner
 
         Item = New ListViewItem
         With Item
-            .Group = ItemGroupNet
+            .Group = ItemGroupAllplan
             .Name = "z02"
             .Text = "Allgemeine Programmdaten"
             .Tag = ""
             .UseItemStyleForSubItems = False
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Tag = ""
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
-            subX2.Tag = Allpl_PathProgramData
-            subX2.Text = PathShorten(Allpl_PathProgramData, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Tag = ""
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
+            SubPfad.Tag = Allpl_PathProgramData
+            SubPfad.Text = PathShorten(Allpl_PathProgramData, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
-        subAction1 = New PictureBox With {.Tag = subX2.Tag}
-        subAction1.Image = My.Resources.Res_Icons.dir1
-        a3_LV.AddEmbeddedControl(subAction1, 1, 1)
-        AddHandler subAction1.MouseClick, AddressOf a3_FolderFolder_MouseClick
-        ToolTip1.SetToolTip(subAction1, subX2.Tag.ToString)
+        OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
+        OrdnerIcon.Image = My.Resources.Res_Icons.dir1
+        a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 1)
+        AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+        ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
 
         '----------------------------------------------------- a3_Pan Ablageordner
 
         Item = New ListViewItem
         With Item
-            .Group = ItemGroupNet
+            .Group = ItemGroupAllplan
             .Name = "z03"
             .Text = "Zentraler Dateiablageordner"
             .Tag = ""
             .UseItemStyleForSubItems = False
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Tag = ""
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Tag = ""
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
 
-            subX2.Tag = Allpl_PathNet
-            subX2.Text = PathShorten(Allpl_PathNet, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
+            SubPfad.Tag = Allpl_PathNet
+            SubPfad.Text = PathShorten(Allpl_PathNet, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
-        subAction1 = New PictureBox With {.Tag = subX2.Tag}
-        subAction1.Image = My.Resources.Res_Icons.dir1
-        a3_LV.AddEmbeddedControl(subAction1, 1, 2)
-        AddHandler subAction1.MouseClick, AddressOf a3_FolderFolder_MouseClick
-        ToolTip1.SetToolTip(subAction1, subX2.Tag.ToString)
+        OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
+        OrdnerIcon.Image = My.Resources.Res_Icons.dir1
+        a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 2)
+        AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+        ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
 
         '----------------------------------------------------- a3_Pan Workgroupmanager
 
         Item = New ListViewItem
         With Item
-            .Group = ItemGroupNet
+            .Group = ItemGroupAllplan
             .Name = "z04"
             .Text = "Workgroupmanager"
             .Tag = ""
             .UseItemStyleForSubItems = False
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Tag = ""
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Tag = ""
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
             ' This row has no path Tag and no folder icon; it only reports Ja, Ja (ausgecheckt) or
             ' Nein.
-            subX2.Tag = ""
+            SubPfad.Tag = ""
             If Allpl_Workgroup = True Then
                 If Allpl_WorkgroupCheckedOut = True Then
-                    subX2.Text = "Ja (ausgecheckt)"
+                    SubPfad.Text = "Ja (ausgecheckt)"
                 Else
-                    subX2.Text = "Ja"
+                    SubPfad.Text = "Ja"
                 End If
             Else
-                subX2.Text = "Nein"
+                SubPfad.Text = "Nein"
             End If
         End With
         a3_LV.Items.Add(Item)
@@ -385,7 +385,7 @@ Partial Public Class Form_Wizard
         Item = New ListViewItem
         ' Empty spacer row that ends the Allplan group.
         With Item
-            .Group = ItemGroupNet
+            .Group = ItemGroupAllplan
             .Name = "z05"
             .Text = ""
             .Tag = ""
@@ -402,23 +402,23 @@ Partial Public Class Form_Wizard
             .Text = "Programmordner"
             .Tag = ""
             .UseItemStyleForSubItems = False
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Tag = ""
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
-            subX2.Tag = LG_PRG
-            subX2.Text = PathShorten(LG_PRG, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Tag = ""
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
+            SubPfad.Tag = LG_PRG
+            SubPfad.Text = PathShorten(LG_PRG, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
 
         ' The folder icon is only added when the path is known, so an empty path leaves the icon
         ' cell blank.
         If LG_PRG <> "" Then
-            subAction1 = New PictureBox With {.Tag = subX2.Tag}
-            subAction1.Image = My.Resources.Res_Icons.dir1
-            a3_LV.AddEmbeddedControl(subAction1, 1, 5)
-            AddHandler subAction1.MouseClick, AddressOf a3_FolderFolder_MouseClick
-            ToolTip1.SetToolTip(subAction1, subX2.Tag.ToString)
+            OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
+            OrdnerIcon.Image = My.Resources.Res_Icons.dir1
+            a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 5)
+            AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+            ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
         End If
 
         '----------------------------------------------------- a3_LV LG VorlagenOrdner
@@ -430,21 +430,21 @@ Partial Public Class Form_Wizard
             .Text = "Vorlagenordner"
             .Tag = ""
             .UseItemStyleForSubItems = False
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Tag = ""
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
-            subX2.Tag = LG_DATA
-            subX2.Text = PathShorten(LG_DATA, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Tag = ""
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
+            SubPfad.Tag = LG_DATA
+            SubPfad.Text = PathShorten(LG_DATA, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
 
         If LG_DATA <> "" Then
-            subAction1 = New PictureBox With {.Tag = subX2.Tag}
-            subAction1.Image = My.Resources.Res_Icons.dir1
-            a3_LV.AddEmbeddedControl(subAction1, 1, 6)
-            AddHandler subAction1.MouseClick, AddressOf a3_FolderFolder_MouseClick
-            ToolTip1.SetToolTip(subAction1, subX2.Tag.ToString)
+            OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
+            OrdnerIcon.Image = My.Resources.Res_Icons.dir1
+            a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 6)
+            AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+            ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
         End If
 
         '----------------------------------------------------- a3_LV AttributEditor
@@ -456,21 +456,21 @@ Partial Public Class Form_Wizard
             .Text = "AttributEditor Daten"
             .Tag = ""
             .UseItemStyleForSubItems = False
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Tag = ""
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
-            subX2.Tag = LG_AE
-            subX2.Text = PathShorten(LG_AE, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Tag = ""
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
+            SubPfad.Tag = LG_AE
+            SubPfad.Text = PathShorten(LG_AE, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
 
         If LG_AE <> "" Then
-            subAction1 = New PictureBox With {.Tag = subX2.Tag}
-            subAction1.Image = My.Resources.Res_Icons.dir1
-            a3_LV.AddEmbeddedControl(subAction1, 1, 7)
-            AddHandler subAction1.MouseClick, AddressOf a3_FolderFolder_MouseClick
-            ToolTip1.SetToolTip(subAction1, subX2.Tag.ToString)
+            OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
+            OrdnerIcon.Image = My.Resources.Res_Icons.dir1
+            a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 7)
+            AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+            ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
         End If
 
         '----------------------------------------------------- a3_LV Schnittstellen
@@ -482,21 +482,21 @@ Partial Public Class Form_Wizard
             .Text = "AttributEditor Schnittstellen"
             .Tag = ""
             .UseItemStyleForSubItems = False
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Tag = ""
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
-            subX2.Tag = LG_GAEB
-            subX2.Text = PathShorten(LG_GAEB, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Tag = ""
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
+            SubPfad.Tag = LG_GAEB
+            SubPfad.Text = PathShorten(LG_GAEB, a3_LV.Columns(2).Width, a3_LV.Font, LabelSize, 20)
         End With
         a3_LV.Items.Add(Item)
 
         If LG_GAEB <> "" Then
-            subAction1 = New PictureBox With {.Tag = subX2.Tag}
-            subAction1.Image = My.Resources.Res_Icons.dir1
-            a3_LV.AddEmbeddedControl(subAction1, 1, 8)
-            AddHandler subAction1.MouseClick, AddressOf a3_FolderFolder_MouseClick
-            ToolTip1.SetToolTip(subAction1, subX2.Tag.ToString)
+            OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
+            OrdnerIcon.Image = My.Resources.Res_Icons.dir1
+            a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 8)
+            AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+            ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
         End If
 
         ' Without a program folder, a3_LGweb covers the path column from the top of z06 to the
@@ -577,10 +577,10 @@ Partial Public Class Form_Wizard
             .Text = ""
             .Tag = ""
             .UseItemStyleForSubItems = False
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
-            subX2.Text = ""
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
+            SubPfad.Text = ""
         End With
         a3_LV.Items.Add(Item)
 
@@ -593,11 +593,11 @@ Partial Public Class Form_Wizard
             .Text = ""
             .Tag = ""
             .UseItemStyleForSubItems = False
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
-            subX2.Text = ""
-            subX2.Font = New Font(subX2.Font, FontStyle.Bold)
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
+            SubPfad.Text = ""
+            SubPfad.Font = New Font(SubPfad.Font, FontStyle.Bold)
         End With
         a3_LV.Items.Add(Item)
 
@@ -610,11 +610,11 @@ Partial Public Class Form_Wizard
             .Text = ""
             .Tag = ""
             .UseItemStyleForSubItems = False
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
-            subX2.Text = ""
-            subX2.Font = New Font(subX2.Font, FontStyle.Bold)
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
+            SubPfad.Text = ""
+            SubPfad.Font = New Font(SubPfad.Font, FontStyle.Bold)
         End With
         a3_LV.Items.Add(Item)
 
@@ -627,11 +627,11 @@ Partial Public Class Form_Wizard
             .Text = ""
             .Tag = ""
             .UseItemStyleForSubItems = False
-            subX1 = .SubItems.Add(.Name & "_Icon")
-            subX1.Text = ""
-            subX2 = .SubItems.Add(.Name & "_Path")
-            subX2.Text = ""
-            subX2.Font = New Font(subX2.Font, FontStyle.Bold)
+            SubIcon = .SubItems.Add(.Name & "_Icon")
+            SubIcon.Text = ""
+            SubPfad = .SubItems.Add(.Name & "_Path")
+            SubPfad.Text = ""
+            SubPfad.Font = New Font(SubPfad.Font, FontStyle.Bold)
         End With
         a3_LV.Items.Add(Item)
 

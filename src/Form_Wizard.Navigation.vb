@@ -44,7 +44,7 @@ Partial Public Class Form_Wizard
             End If
         End If
         If IO.File.Exists(Allpl_PathPrjDat & "\Project.Dat.xml") Then
-            Dim Text As String = ""
+            Dim PrjText As String = ""
             Dim lock As New List(Of String)
             For Each arglock As String In My.Computer.FileSystem.GetFiles _
                     (Allpl_PathPrjDat, FileIO.SearchOption.SearchTopLevelOnly, "*.lck")
@@ -52,21 +52,21 @@ Partial Public Class Form_Wizard
                 ' A lock file that still exists after the delete attempt is held by a running
                 ' session. Only those files name a project in use.
                 If IO.File.Exists(arglock) = True Then
-                    Text = Path.GetFileNameWithoutExtension(arglock).Trim
+                    PrjText = Path.GetFileNameWithoutExtension(arglock).Trim
                     ' Lock file names carry a project number, optionally with a leading "n" or
                     ' "N". CLng then drops leading zeros so the result matches the Number element
                     ' in Project.Dat.xml: "N0042.lck" gives "0042", then "42". If the name is not
                     ' numeric, CLng fails, the error is skipped and the unconverted text is added.
-                    If Strings.Left(Text, 1).ToLower = "n".ToLower Then Text = Strings.Right(Text, Text.Length - 1)
-                    Text = CLng(Text).ToString
-                    lock.Add(Path.GetFileNameWithoutExtension(Text))
+                    If Strings.Left(PrjText, 1).ToLower = "n".ToLower Then PrjText = Strings.Right(PrjText, PrjText.Length - 1)
+                    PrjText = CLng(PrjText).ToString
+                    lock.Add(Path.GetFileNameWithoutExtension(PrjText))
                 End If
             Next
             If lock.Count > 0 Then
                 Visible = True
                 ' Starting with a line break puts the project list on its own line below the
                 ' heading.
-                Text = vbCrLf
+                PrjText = vbCrLf
                 Dim PrjDataXML As New System.Xml.XmlDocument With {.PreserveWhitespace = False}
                 PrjDataXML.Load(Allpl_PathPrjDat & "\Project.Dat.xml")
                 Dim PrjDataXML_root As System.Xml.XmlNode = _XML.XML_getNode(PrjDataXML, "AllplanProjectData")
@@ -75,13 +75,13 @@ Partial Public Class Form_Wizard
                         ' Lock numbers with no matching project add no line. Only the first match
                         ' is listed.
                         If _XML.XML_getValueString(PrjDataXML_AllplanProjectData, "Number", _XML.XML_Attribut.InnerText, "") = arglock Then
-                            Text = Text & "- " & _XML.XML_getValueString(PrjDataXML_AllplanProjectData, "Name", _XML.XML_Attribut.InnerText, "") & vbCrLf
+                            PrjText = PrjText & "- " & _XML.XML_getValueString(PrjDataXML_AllplanProjectData, "Name", _XML.XML_Attribut.InnerText, "") & vbCrLf
                             Exit For
                         End If
                     Next
                 Next
                 If MsgBox(
-                        "Folgende Projekte sind in Allplan " & ProgrammVersion.ToString & " in Bearbeitung:" & Text & vbNewLine & vbNewLine &
+                        "Folgende Projekte sind in Allplan " & ProgrammVersion.ToString & " in Bearbeitung:" & PrjText & vbNewLine & vbNewLine &
                         "Wir empfehlen alle Allplan " & ProgrammVersion & " Versionen zu beenden." & vbNewLine &
                         "Fortfahren?", MsgBoxStyle.YesNo + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, ProgrammName) = MsgBoxResult.No Then
                     End
@@ -431,47 +431,47 @@ Partial Public Class Form_Wizard
         End Try
     End Function
 
-    Private Sub AllplanCheck(ByVal nZipFileType As String, ByVal nTeile() As String, ByRef AllplanProjekte As String)
+    Private Sub AllplanCheck(ByVal nOrdner As String, ByVal nTeile() As String, ByRef AllplanProjekte As String)
         Try
-            If nZipFileType.ToLower & "\" = "prj\".ToLower Then
+            If nOrdner.ToLower & "\" = "prj\".ToLower Then
                 If Not UBound(nTeile) < 1 Then
-                    Dim ts1 As String = nTeile(1).Trim
-                    If Strings.Right(ts1, 4).ToLower = ".prj".ToLower Then ts1 = Strings.Left(ts1, ts1.Length - 4)
+                    Dim PrjName As String = nTeile(1).Trim
+                    If Strings.Right(PrjName, 4).ToLower = ".prj".ToLower Then PrjName = Strings.Left(PrjName, PrjName.Length - 4)
                     ' AllplanProjekte is a CRLF-separated list of projects already handled.
                     ' Padding it with CRLF on both sides lets the first and last entries match as
                     ' whole lines only. The match ignores case.
-                    If InStr(vbCrLf & vbCrLf & AllplanProjekte & vbCrLf & vbCrLf, vbCrLf & ts1 & vbCrLf, vbTextCompare) > 0 Then Exit Sub
+                    If InStr(vbCrLf & vbCrLf & AllplanProjekte & vbCrLf & vbCrLf, vbCrLf & PrjName & vbCrLf, vbTextCompare) > 0 Then Exit Sub
                     ' The old result file is removed first so a stale path is never read if
                     ' prjtool writes nothing.
                     If File.Exists(PfadTmp & "\Prj.txt") Then File.Delete(PfadTmp & "\Prj.txt")
                     Dim startInfo = New ProcessStartInfo()
                     startInfo.FileName = Allpl_PathProgram & "\Prg\prjtool.exe"
                     ' Quotes are stripped from the name so it cannot break the argument quoting.
-                    startInfo.Arguments = """" & ts1.Replace("""", "") & """" & " -getpath " & """" & PfadTmp & "\Prj.txt" & """"
+                    startInfo.Arguments = """" & PrjName.Replace("""", "") & """" & " -getpath " & """" & PfadTmp & "\Prj.txt" & """"
                     startInfo.WindowStyle = ProcessWindowStyle.Hidden
                     Dim prjProcess As Process = Process.Start(startInfo)
                     ' WaitForExit blocks the UI thread until prjtool finishes.
                     prjProcess.WaitForExit()
-                    Dim InhaltFenster As String() = Split(File.ReadAllText(PfadTmp & "\Prj.txt", System.Text.Encoding.Default).ToString, vbCrLf, , vbTextCompare)
+                    Dim PrjZeilen As String() = Split(File.ReadAllText(PfadTmp & "\Prj.txt", System.Text.Encoding.Default).ToString, vbCrLf, , vbTextCompare)
                     ' An empty first line from -getpath means the project is unknown, so it is
                     ' created under this machine name.
-                    If InhaltFenster(0).Trim = "" Then
-                        Debug.Print("Alplan-Prj NEW: " & """" & ts1 & """" & " -create " & Allpl_NameMachine & " -name")
+                    If PrjZeilen(0).Trim = "" Then
+                        Debug.Print("Alplan-Prj NEW: " & """" & PrjName & """" & " -create " & Allpl_NameMachine & " -name")
                         startInfo = New ProcessStartInfo()
                         startInfo.FileName = Allpl_PathProgram & "\Prg\prjtool.exe"
-                        startInfo.Arguments = """" & ts1.Replace("""", "") & """" & " -create " & Allpl_NameMachine & " -name"
+                        startInfo.Arguments = """" & PrjName.Replace("""", "") & """" & " -create " & Allpl_NameMachine & " -name"
                         startInfo.WindowStyle = ProcessWindowStyle.Hidden
                         prjProcess = Process.Start(startInfo)
                         prjProcess.WaitForExit()
                     Else
-                        Debug.Print("Alplan-Prj EXIST: " & ts1)
+                        Debug.Print("Alplan-Prj EXIST: " & PrjName)
                     End If
                     ' The project is recorded whether it was found or created, so prjtool runs
                     ' once per project. If an exception occurs, it is not recorded.
-                    AllplanProjekte = AllplanProjekte & ts1 & vbCrLf
+                    AllplanProjekte = AllplanProjekte & PrjName & vbCrLf
                 End If
             End If
-        Catch ex21 As Exception
+        Catch ex As Exception
             Debug.Print("Fehler: Allplan PrjTool")
         End Try
     End Sub

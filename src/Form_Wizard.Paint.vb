@@ -15,7 +15,7 @@ Partial Public Class Form_Wizard
         ' Any failure below is skipped silently, so the function returns 0 rather than throwing;
         ' callers must treat 0 as "unknown".
         On Error Resume Next
-        Dim RetXX&
+        Dim AufloesungX&
         Dim hdc As IntPtr
         Dim G As System.Drawing.Graphics
         G = Me.CreateGraphics
@@ -24,24 +24,24 @@ Partial Public Class Form_Wizard
         hdc = G.GetHdc ' Get a DC
 
         ' Horizontal pixels per logical inch, e.g. 96 at 100 % display scaling or 144 at 150 %.
-        RetXX& = apiGetDeviceCaps(hdc, LOGPIXELSX)
+        AufloesungX& = apiGetDeviceCaps(hdc, LOGPIXELSX)
 
         G.ReleaseHdc(hdc)    ' Release the DC
         G.Dispose()     ' Release the Graphics object
 
-        Return RetXX
+        Return AufloesungX
     End Function
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
         ' A failed draw call is skipped and the remaining lines are still drawn.
         On Error Resume Next
-        Dim Rot2 As New Pen(Modul_Start.Specialcolor)
+        Dim Akzent As New Pen(Modul_Start.Specialcolor)
 
 
         Dim Schwarz As New Pen(Color.Black)
 
         ' The separator sits just above the button row, e.g. client height 500, button height 23
         ' and Rahmen 10 give y = 457.
-        e.Graphics.DrawLine(Rot2, 0, ClientRectangle.Height - But_cancel.Height - 2 * Rahmen, Width, ClientRectangle.Height - But_cancel.Height - 2 * Rahmen)
+        e.Graphics.DrawLine(Akzent, 0, ClientRectangle.Height - But_cancel.Height - 2 * Rahmen, Width, ClientRectangle.Height - But_cancel.Height - 2 * Rahmen)
         ' The form paints its own one-pixel black frame, using the outer Width and Height.
         e.Graphics.DrawLine(Schwarz, 0, 0, Width, 0)
         ' Height - 1 and Width - 1 are the last visible pixel row and column; drawing at Height or
@@ -49,7 +49,7 @@ Partial Public Class Form_Wizard
         e.Graphics.DrawLine(Schwarz, 0, Height - 1, Width, Height - 1)
         e.Graphics.DrawLine(Schwarz, 0, 0, 0, Height - 0)
         e.Graphics.DrawLine(Schwarz, Width - 1, 0, Width - 1, Height - 0)
-        Rot2.Dispose()
+        Akzent.Dispose()
         Schwarz.Dispose()
     End Sub
     Private ShownLaeuft As Boolean = False

@@ -2,7 +2,7 @@ Imports Microsoft.Win32
 ''' <summary>
 ''' Values 0 to 6 pick a hive in the process's own registry view. Values 20 to 26 pick the same hive
 ''' in the opposite view: a 64-bit process gets the 32-bit view and a 32-bit process gets the 64-bit
-''' view. Each pair is exactly 20 apart, for example HKEY_LOCAL_MACHINE = 4 and XorX_LOCAL_MACHINE =
+''' view. Each pair is exactly 20 apart, for example HKEY_LOCAL_MACHINE = 4 and OTHERVIEW_LOCAL_MACHINE =
 ''' 24.
 ''' </summary>
 Public Class INIRegistry
@@ -16,13 +16,13 @@ Public Class INIRegistry
         HKEY_LOCAL_MACHINE = 4
         HKEY_PERFORMANCE_DATA = 5
         HKEY_USERS = 6
-        XorX_CLASSES_ROOT = 20
-        XorX_CURRENT_CONFIG = 21
-        XorX_CURRENT_USER = 22
-        XorX_DYNDATA = 23
-        XorX_LOCAL_MACHINE = 24
-        XorX_PERFORMANCE_DATA = 25
-        XorX_USERS = 26
+        OTHERVIEW_CLASSES_ROOT = 20
+        OTHERVIEW_CURRENT_CONFIG = 21
+        OTHERVIEW_CURRENT_USER = 22
+        OTHERVIEW_DYNDATA = 23
+        OTHERVIEW_LOCAL_MACHINE = 24
+        OTHERVIEW_PERFORMANCE_DATA = 25
+        OTHERVIEW_USERS = 26
     End Enum
     ''' ----------------------------------------------------------------------------------
     ''' <summary>
@@ -51,7 +51,7 @@ Public Class INIRegistry
                 GetRegKey = Registry.PerformanceData
             Case INIRegistry.ERegistryPossibleRoots.HKEY_USERS
                 GetRegKey = Registry.Users
-            Case INIRegistry.ERegistryPossibleRoots.XorX_CLASSES_ROOT
+            Case INIRegistry.ERegistryPossibleRoots.OTHERVIEW_CLASSES_ROOT
                 ' The view is chosen against the process bitness, so the same enum value resolves
                 ' to different physical keys in 32-bit and 64-bit builds of the wizard.
                 If Environment.Is64BitProcess Then
@@ -59,37 +59,37 @@ Public Class INIRegistry
                 Else
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.ClassesRoot, Microsoft.Win32.RegistryView.Registry64)
                 End If
-            Case INIRegistry.ERegistryPossibleRoots.XorX_CURRENT_CONFIG
+            Case INIRegistry.ERegistryPossibleRoots.OTHERVIEW_CURRENT_CONFIG
                 If Environment.Is64BitProcess Then
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.CurrentConfig, Microsoft.Win32.RegistryView.Registry32)
                 Else
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.CurrentConfig, Microsoft.Win32.RegistryView.Registry64)
                 End If
-            Case INIRegistry.ERegistryPossibleRoots.XorX_CURRENT_USER
+            Case INIRegistry.ERegistryPossibleRoots.OTHERVIEW_CURRENT_USER
                 If Environment.Is64BitProcess Then
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.CurrentUser, Microsoft.Win32.RegistryView.Registry32)
                 Else
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.CurrentUser, Microsoft.Win32.RegistryView.Registry64)
                 End If
-            Case INIRegistry.ERegistryPossibleRoots.XorX_DYNDATA
+            Case INIRegistry.ERegistryPossibleRoots.OTHERVIEW_DYNDATA
                 If Environment.Is64BitProcess Then
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.DynData, Microsoft.Win32.RegistryView.Registry32)
                 Else
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.DynData, Microsoft.Win32.RegistryView.Registry64)
                 End If
-            Case INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE
+            Case INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE
                 If Environment.Is64BitProcess Then
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry32)
                 Else
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry64)
                 End If
-            Case INIRegistry.ERegistryPossibleRoots.XorX_PERFORMANCE_DATA
+            Case INIRegistry.ERegistryPossibleRoots.OTHERVIEW_PERFORMANCE_DATA
                 If Environment.Is64BitProcess Then
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.PerformanceData, Microsoft.Win32.RegistryView.Registry32)
                 Else
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.PerformanceData, Microsoft.Win32.RegistryView.Registry64)
                 End If
-            Case INIRegistry.ERegistryPossibleRoots.XorX_USERS
+            Case INIRegistry.ERegistryPossibleRoots.OTHERVIEW_USERS
                 If Environment.Is64BitProcess Then
                     GetRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.Users, Microsoft.Win32.RegistryView.Registry32)
                 Else

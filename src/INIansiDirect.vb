@@ -9,7 +9,7 @@ Module INIansiDirect
                                          ByVal lpFileName As String) As Integer
 
     Private Declare Ansi Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String,
-                                       ByVal lpSchlüsselName As String,
+                                       ByVal lpKeyName As String,
                                        ByVal lpDefault As String,
                                        ByVal lpReturnedString As String,
                                        ByVal nSize As Integer,
@@ -18,7 +18,6 @@ Module INIansiDirect
     Public Function DirectWrite(nFile As String, nSektion As String, nKey As String, nValue As String) As Boolean
         On Error Resume Next
         Dim nResult As Boolean = False
-        Dim nValL As Integer = 0
         ' A nonzero API result means the write succeeded; any error under On Error Resume Next
         ' leaves False.
         nResult = (WritePrivateProfileString(nSektion, nKey, nValue, nFile) <> 0)
@@ -30,16 +29,16 @@ Module INIansiDirect
                                Optional nBufferSize As Integer = 1024) As String
         On Error Resume Next
         Dim nResult As String = nDefault
-        Dim nTmp As String
+        Dim nPuffer As String
         Dim nValL As Integer
         If Not IO.File.Exists(nFile) Then
             Return nResult
         End If
-        nTmp = Space(nBufferSize)
+        nPuffer = Space(nBufferSize)
         ' The return value counts the characters copied without the terminator; values longer than
         ' nBufferSize minus one come back cut off.
-        nValL = GetPrivateProfileString(nSektion, nKey, nDefault, nTmp, nBufferSize, nFile)
-        nResult = Left(nTmp, nValL)
+        nValL = GetPrivateProfileString(nSektion, nKey, nDefault, nPuffer, nBufferSize, nFile)
+        nResult = Left(nPuffer, nValL)
         Return nResult
     End Function
 End Module

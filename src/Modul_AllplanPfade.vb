@@ -90,7 +90,7 @@ Module Modul_AllplanPfade
             Dim pAllplInstRoot_AllplanDataPath as string = ""
             Dim pAllplInstRoot_sonstiges As String = ""
 
-            ' HKEY_LOCAL_MACHINE is tried first and XorX_LOCAL_MACHINE second. Only a non-empty
+            ' HKEY_LOCAL_MACHINE is tried first and OTHERVIEW_LOCAL_MACHINE second. Only a non-empty
             ' ProgramDrive decides which root is used, so the other values may still be empty and
             ' are checked later.
             If pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.HKEY_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDrive", "") <> "" Then
@@ -105,16 +105,16 @@ Module Modul_AllplanPfade
                 ' ProgramDataDrive and ProgramDataPath are joined here. For example, "D:" &
                 ' "\Programdaten" gives "D:\Programdaten".
                 pAllplInstRoot_AllplanDataPath = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.HKEY_LOCAL_MACHINE, "Software\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDataDrive", "") & pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.HKEY_LOCAL_MACHINE, "Software\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDataPath", "")
-            ElseIf pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "Software\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDrive", "") <> "" Then
-                pAllplInstRoot_prgDrive = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDrive", "")
-                pAllplInstRoot_prgPath = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramPath", "")
-                pAllplInstRoot_prgDadDrive = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDataDrive", "")
-                pAllplInstRoot_prgDadPath = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDataPath", "")
-                pAllplInstRoot_netDrive = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "NetDrive", "")
-                pAllplInstRoot_netPath = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "NetPath", "")
-                pAllplInstRoot_datDrive = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "DataDrive", "")
-                pAllplInstRoot_datPath = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "DataPath", "")
-                pAllplInstRoot_AllplanDataPath = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "Software\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDataDrive", "") & pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "Software\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDataPath", "")
+            ElseIf pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "Software\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDrive", "") <> "" Then
+                pAllplInstRoot_prgDrive = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDrive", "")
+                pAllplInstRoot_prgPath = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramPath", "")
+                pAllplInstRoot_prgDadDrive = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDataDrive", "")
+                pAllplInstRoot_prgDadPath = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDataPath", "")
+                pAllplInstRoot_netDrive = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "NetDrive", "")
+                pAllplInstRoot_netPath = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "NetPath", "")
+                pAllplInstRoot_datDrive = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "DataDrive", "")
+                pAllplInstRoot_datPath = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "DataPath", "")
+                pAllplInstRoot_AllplanDataPath = pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "Software\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDataDrive", "") & pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "Software\Nemetschek\Allplan\" & nRegVersion & ".0\InstallRoot", "ProgramDataPath", "")
             Else
                 GetAllplanPath = 0
                 Exit Function
@@ -174,7 +174,7 @@ Module Modul_AllplanPfade
             '---------------------------------------------------------------------------------------------------------------------------
 
             Dim pAllPl_WgPath As String = "" 'Workgroup-Pfad  (entweder leer bei nicht WG, oder info, wo der zu finden ist)
-            Dim pAllPl_WgPathXorX as string = "0"
+            Dim pAllPl_WgActive as string = "0"
 
             ' Wenn entweder nicht WG oder im Falle WG wir den Pfad als Info brauchen ----------------------------------------------------------------
             If CLng(nRegVersion) >= 2022 Then
@@ -188,7 +188,7 @@ Module Modul_AllplanPfade
                         ' The registry net path is kept as the workgroup path until the XML
                         ' supplies one. "0" means not active.
                         pAllPl_WgPath = pAllplInstRoot_netDrive & pAllplInstRoot_netPath
-                        pAllPl_WgPathXorX = "0"
+                        pAllPl_WgActive = "0"
 
 
                         'TEST XML EINLESEN
@@ -199,7 +199,7 @@ Module Modul_AllplanPfade
                         Try
                             ' A failed Load is retried once with LoadXml on the raw file text.
                             xmlDoc.Load(pAllplInstRoot_sonstiges & "\NetManager.xml")
-                        Catch exBec As Exception
+                        Catch ex As Exception
                             pLoadXmlUsual = false 'Dann müssen wir das Auslesen später händisch machen
                         End Try
                         
@@ -218,14 +218,14 @@ Module Modul_AllplanPfade
                         
                         If Left(pAllPl_WgPath,2) = "\\" Then
                             'It's UNC
-                            Dim pCount = InStr(3, pAllPl_WgPath, "\", CompareMethod.Text)
-                            pCount = InStr(pCount + 1, pAllPl_WgPath, "\", CompareMethod.Text)
-                            If pCount = 0 Then
+                            Dim pPos = InStr(3, pAllPl_WgPath, "\", CompareMethod.Text)
+                            pPos = InStr(pPos + 1, pAllPl_WgPath, "\", CompareMethod.Text)
+                            If pPos = 0 Then
                                 pAllplInstRoot_netDrive = pAllPl_WgPath
                                 pAllplInstRoot_netPath = "\"
                             else
-                                pAllplInstRoot_netDrive = Left(pAllPl_WgPath, pCount - 1)
-                                pAllplInstRoot_netPath = Right(pAllPl_WgPath, Len(pAllPl_WgPath) - pCount + 1)
+                                pAllplInstRoot_netDrive = Left(pAllPl_WgPath, pPos - 1)
+                                pAllplInstRoot_netPath = Right(pAllPl_WgPath, Len(pAllPl_WgPath) - pPos + 1)
                             End If
                         Elseif Mid(pAllPl_WgPath,2,2) = ":\" then
                             pAllplInstRoot_netDrive = Left(pAllPl_WgPath, 2)
@@ -238,8 +238,8 @@ Module Modul_AllplanPfade
                         Dim pActivenode As XmlNode= xmlDoc.SelectSingleNode("//AllplanNetManagerSettings/Active")
                         ' Only the exact trimmed text "1" marks the net manager as active. Any
                         ' other value keeps "0".
-                        If Trim(pActivenode.InnerText) = "1" Then pAllPl_WgPathXorX = "1"
-                        If pLogInfo <> "" Then txt_WriteAll(pLogInfo, nRegVersion & "-NetManagerXML|Admin: " & pAllPl_WgPathXorX & vbCrLf, True, True)
+                        If Trim(pActivenode.InnerText) = "1" Then pAllPl_WgActive = "1"
+                        If pLogInfo <> "" Then txt_WriteAll(pLogInfo, nRegVersion & "-NetManagerXML|Admin: " & pAllPl_WgActive & vbCrLf, True, True)
 
                         pPathnode = Nothing : pActivenode = Nothing
 
@@ -262,14 +262,14 @@ Module Modul_AllplanPfade
                             pAllPl_WgPath = Trim(pSectorContentB(0))
                             If Left(pAllPl_WgPath,2) = "\\" Then
                                 'It's UNC
-                                Dim pCount = InStr(3, pAllPl_WgPath, "\", CompareMethod.Text)
-                                pCount = InStr(pCount + 1, pAllPl_WgPath, "\", CompareMethod.Text)
-                                If pCount = 0 Then
+                                Dim pPos = InStr(3, pAllPl_WgPath, "\", CompareMethod.Text)
+                                pPos = InStr(pPos + 1, pAllPl_WgPath, "\", CompareMethod.Text)
+                                If pPos = 0 Then
                                     pAllplInstRoot_netDrive = pAllPl_WgPath
                                     pAllplInstRoot_netPath = "\"
                                 else
-                                    pAllplInstRoot_netDrive = Left(pAllPl_WgPath, pCount - 1)
-                                    pAllplInstRoot_netPath = Right(pAllPl_WgPath, Len(pAllPl_WgPath) - pCount + 1)
+                                    pAllplInstRoot_netDrive = Left(pAllPl_WgPath, pPos - 1)
+                                    pAllplInstRoot_netPath = Right(pAllPl_WgPath, Len(pAllPl_WgPath) - pPos + 1)
                                 End If
                             Elseif Mid(pAllPl_WgPath,2,2) = ":\" then
                                 pAllplInstRoot_netDrive = Left(pAllPl_WgPath, 2)
@@ -280,12 +280,12 @@ Module Modul_AllplanPfade
                             If pLogInfo <> "" Then txt_WriteAll(pLogInfo, nRegVersion & "-NetManagerFILE|NetPath: " & pAllplInstRoot_netPath & vbCrLf, True, True)
 
                             ' This split runs after the Path values are already written. A failure
-                            ' here keeps the new drive and path but leaves pAllPl_WgPathXorX at
+                            ' here keeps the new drive and path but leaves pAllPl_WgActive at
                             ' "0".
                             pSectorContentA = Split(pFileContent, "<Active>", -1, CompareMethod.Text)
                             pSectorContentB = Split(pSectorContentA(1), "</Active>", -1, CompareMethod.Text)
-                            If Trim(pSectorContentB(0)) = "1" Then pAllPl_WgPathXorX = "1"
-                            If pLogInfo <> "" Then txt_WriteAll(pLogInfo, nRegVersion & "-NetManagerFILE|Admin: " & pAllPl_WgPathXorX & vbCrLf, True, True)
+                            If Trim(pSectorContentB(0)) = "1" Then pAllPl_WgActive = "1"
+                            If pLogInfo <> "" Then txt_WriteAll(pLogInfo, nRegVersion & "-NetManagerFILE|Admin: " & pAllPl_WgActive & vbCrLf, True, True)
 
                         Catch  ex As Exception
                             If pLogInfo <> "" Then txt_WriteAll(pLogInfo, "-NetManagerFILE|Could not load: " & pAllplInstRoot_sonstiges & "\NetManager.xml" & vbCrLf, True, True)
@@ -440,7 +440,7 @@ Module Modul_AllplanPfade
                     ' From 2022 on, the Active flag from NetManager.xml decides. Older versions
                     ' use the InstallTrace NETMANAGER value "on" from either root, compared
                     ' case-insensitively.
-                    If pAllPl_WgPathXorX = "1" Then
+                    If pAllPl_WgActive = "1" Then
                         nAllpl_Workgroup = True
                     Else
                         nAllpl_Workgroup = False
@@ -448,7 +448,7 @@ Module Modul_AllplanPfade
                         
                 Else
                     'Die alte Version
-                     If pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.HKEY_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallTrace", "NETMANAGER", "").ToLower = "on" OrElse pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.XorX_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallTrace", "NETMANAGER", "").ToLower = "on" Then
+                     If pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.HKEY_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallTrace", "NETMANAGER", "").ToLower = "on" OrElse pReg.QueryValue(INIRegistry.ERegistryPossibleRoots.OTHERVIEW_LOCAL_MACHINE, "SOFTWARE\Nemetschek\Allplan\" & nRegVersion & ".0\InstallTrace", "NETMANAGER", "").ToLower = "on" Then
                         nAllpl_Workgroup = True
                     Else
                         nAllpl_Workgroup = False
@@ -484,11 +484,11 @@ Module Modul_AllplanPfade
                                 ' Fields come in the order AllplanUserListeCoded joins them: pID,
                                 ' pIDDir, pPWD, pUserName, pNot1, pPath, pActiv. An empty result
                                 ' splits to one element and leaves the defaults.
-                                Dim pAllplanWgPfadString() As String = Split(pDATA, "|", , CompareMethod.Text)
-                                If pAllplanWgPfadString.Length >= 5 Then
-                                    nAllpl_NameUser = pAllplanWgPfadString(1)
-                                    nAllpl_PathUser = pAllplanWgPfadString(5)
-                                    If pAllplanWgPfadString(2) = "1" Then nAllpl_Admin = True
+                                Dim pUserFelder() As String = Split(pDATA, "|", , CompareMethod.Text)
+                                If pUserFelder.Length >= 5 Then
+                                    nAllpl_NameUser = pUserFelder(1)
+                                    nAllpl_PathUser = pUserFelder(5)
+                                    If pUserFelder(2) = "1" Then nAllpl_Admin = True
                                 End If
                             End If
 

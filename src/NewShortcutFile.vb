@@ -10,7 +10,7 @@ Module NewShortcutFile
                           Optional ByVal nWorkDirectory As String = "",
                           Optional ByVal nDescription As String = "",
                           Optional ByVal nWindowStyle As Integer = 1, 'alt. Styles: 3=Maximized 7=Minimized
-                          Optional ByVal nIconLocation As Integer = 0,
+                          Optional ByVal nIconIndex As Integer = 0,
                           Optional ByVal nHotKey As String = "") As String
         'This function will return the path/filename of the shortcut (if successful)
         MakeShortcut = ""
@@ -37,7 +37,7 @@ Module NewShortcutFile
                     .WindowStyle = nWindowStyle 'to create a shortcut to minimized program is 7
                     ' This uses the "file,index" form, so index 0 takes the first icon inside the
                     ' target file itself.
-                    .IconLocation = nTargetFile & "," & nIconLocation
+                    .IconLocation = nTargetFile & "," & nIconIndex
                     If nDescription <> "" Then .Description = nDescription
                     If nHotKey <> "" Then .Hotkey = nHotKey
                     .Save()

@@ -401,13 +401,13 @@ Module ZipServer
             ' Percent per 4096-byte chunk. For example, an entry of 40960 bytes gives 10. A size
             ' of 0 gives Infinity, and entries smaller than the buffer exceed 100, so both are
             ' capped.
-            Dim DefValue As Double = 100 * buffer.Length / entry.Size
+            Dim pbStep As Double = 100 * buffer.Length / entry.Size
 
-            If DefValue > 100 Then DefValue = 100
+            If pbStep > 100 Then pbStep = 100
 
             Do
 
-                pbCount += DefValue
+                pbCount += pbStep
                 ' The running total is passed on each pass, not the increment.
                 nPB.AddValue(CSng(pbCount))
                 Application.DoEvents()
@@ -567,13 +567,13 @@ Module ZipServer
                 Dim pbCount As Double = 0
                 ' Same per-chunk percent as in extraction. For example, 8192 bytes gives 50 per
                 ' chunk.
-                Dim DefValue As Double = 100 * buffer.Length / filestream.Length
+                Dim pbStep As Double = 100 * buffer.Length / filestream.Length
 
-                If DefValue > 100 Then DefValue = 100
+                If pbStep > 100 Then pbStep = 100
 
                 Do While BytesRead > 0
 
-                    pbCount += DefValue
+                    pbCount += pbStep
 
                     F_Extract.SubPB.AddValue(CSng(pbCount))
                     F_Extract.Refresh()

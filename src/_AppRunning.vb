@@ -1,34 +1,34 @@
 Module _AppRunning
     '######## PRÜFT, OB DER VORGANG BEREITS LÄUFT ######################
-    '## Startdatei muss mit DateinamC!! übergeben werden.
+    '## Startdatei muss mit Dateinamen (inkl. Endung) übergeben werden.
     '## der eigene Prozess wird natürlich auch gefunden!!!
     ' NUR *NUR PRÜFEN*
     Public Function IsAppRunning(sFilename As String,
                              Optional bCompareFullPath As Boolean = False,
-                             Optional ByVal nAction As eActionState = 0,
+                             Optional ByVal nAction As eActionState = eActionState.DoNothing,
                              Optional ByRef nWindowHandle As Integer = -1) As Boolean
         Dim bResult As Boolean = False
         Dim aProcess() As Process = Process.GetProcesses()
         Dim app As Process
         Dim nHandle As IntPtr
-        Dim sDateinamC As String
-        Dim bDataReady As Boolean
+        Dim sModulPfad As String
+        Dim bGefunden As Boolean
         ' Liste aller aktuell laufenden Prozesse
         For Each app In aProcess
             Try
                 nHandle = app.MainWindowHandle
                 ' Processes without a main window are skipped here, unlike in IsAppRunningInfo.
                 If CLng(nHandle) > 0 Then
-                    sDateinamC = app.MainModule.FileName.ToLower
+                    sModulPfad = app.MainModule.FileName.ToLower
                     ' überprüfen, ob der Prozess der richtige ist
                     If bCompareFullPath Then
-                        bDataReady = (sDateinamC = sFilename.ToLower)
+                        bGefunden = (sModulPfad = sFilename.ToLower)
                     Else
                         ' Case-insensitive match on a backslash plus the name, e.g. "tool.exe"
                         ' matches "c:\apps\tool.exe".
-                        bDataReady = (sDateinamC.IndexOf("\" & sFilename.ToLower) > 0)
+                        bGefunden = (sModulPfad.IndexOf("\" & sFilename.ToLower) > 0)
                     End If
-                    If bDataReady Then
+                    If bGefunden Then
                         Try
                             ' The handle is only written when the caller passes zero or more; the
                             ' default -1 leaves it untouched.
@@ -66,24 +66,24 @@ Module _AppRunning
     ''' </summary>
     Public Function IsAppRunningInfo(sFilename As String, ByRef nTitle As String, ByRef nPath As String, ByRef nProcessID As Integer,
                                  Optional bCompareFullPath As Boolean = False,
-                                 Optional ByVal nAction As eActionState = 0,
+                                 Optional ByVal nAction As eActionState = eActionState.DoNothing,
                                  Optional ByRef nWindowHandle As Integer = -1) As Boolean
         Dim bResult As Boolean = False
         Dim aProcess() As Process = Process.GetProcesses()
         Dim app As Process
-        Dim sDateinamC As String
-        Dim bDataReady As Boolean
+        Dim sModulPfad As String
+        Dim bGefunden As Boolean
         ' Liste aller aktuell laufenden Prozesse
         For Each app In aProcess
             Try
-                sDateinamC = app.MainModule.FileName.ToLower
+                sModulPfad = app.MainModule.FileName.ToLower
                 ' überprüfen, ob der Prozess der richtige ist
                 If bCompareFullPath Then
-                    bDataReady = (sDateinamC = sFilename.ToLower)
+                    bGefunden = (sModulPfad = sFilename.ToLower)
                 Else
-                    bDataReady = (sDateinamC.IndexOf("\" & sFilename.ToLower) > 0)
+                    bGefunden = (sModulPfad.IndexOf("\" & sFilename.ToLower) > 0)
                 End If
-                If bDataReady Then
+                If bGefunden Then
                     Try
                         If (nWindowHandle > -1) Then nWindowHandle = CType(app.MainWindowHandle, Integer)
                         ' Outputs are set before the action, while the process can still be read,

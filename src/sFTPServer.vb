@@ -481,12 +481,12 @@ Friend Class ListViewEx
     Private Sub PlaceControls()
         For Each ec As EmbeddedControl In EmbeddedControls
             If ec.Row < Items.Count AndAlso ec.Column < Columns.Count Then
-                Dim nRow As Rectangle = Items(ec.Row).Bounds
-                Dim nLeft As Integer = nRow.Left
+                Dim nRowBounds As Rectangle = Items(ec.Row).Bounds
+                Dim nLeft As Integer = nRowBounds.Left
                 For c As Integer = 0 To ec.Column - 1
                     nLeft += Columns(c).Width
                 Next
-                Dim nCell As New Rectangle(nLeft, nRow.Top, Columns(ec.Column).Width, nRow.Height)
+                Dim nCell As New Rectangle(nLeft, nRowBounds.Top, Columns(ec.Column).Width, nRowBounds.Height)
                 If ec.Control.Bounds <> nCell Then ec.Control.Bounds = nCell
                 ec.Control.Visible = True
             Else
