@@ -213,10 +213,10 @@ Partial Public Class Form_Wizard
                                 'nicht vorhanden
                             Else
                                 Dim Papierkorb As New FileOperationAPIWrapper()
-                                Dim inhalt As String = System.IO.File.ReadAllText(PfadTmp & "\Del.txt", System.Text.Encoding.Default).ToString
+                                Dim inhalt As String = System.IO.File.ReadAllText(PfadTmp & "\Del.txt", System.Text.Encoding.Default)
                                 Dim lines As String() = Split(inhalt, vbCrLf)
                                 For k As Integer = 0 To UBound(lines)
-                                    Dim tmp As String = ReplaceStrings(lines(k).ToString.Trim, True, True)
+                                    Dim tmp As String = ReplaceStrings(lines(k).Trim, True, True)
 
                                     If Trim(tmp) <> "" Then
                                         If File.Exists(tmp) = True Then
@@ -350,10 +350,10 @@ Partial Public Class Form_Wizard
                                 'nicht vorhanden
                             Else
                                 Dim myATTRIB As System.IO.FileAttributes
-                                Dim inhalt As String = System.IO.File.ReadAllText(PfadTmp & "\Hide.txt", System.Text.Encoding.Default).ToString
+                                Dim inhalt As String = System.IO.File.ReadAllText(PfadTmp & "\Hide.txt", System.Text.Encoding.Default)
                                 Dim lines As String() = Split(inhalt, vbCrLf)
                                 For k As Integer = 0 To UBound(lines)
-                                    Dim tmp As String = ReplaceStrings(lines(k).ToString.Trim, True, True)
+                                    Dim tmp As String = ReplaceStrings(lines(k).Trim, True, True)
 
                                     If Trim(tmp) <> "" Then
                                         If File.Exists(tmp) = True Then
@@ -369,9 +369,9 @@ Partial Public Class Form_Wizard
 
                             '--- web.ini ablegen ---
                             If Not CInt(GruppenNr) > 19 Then
-                                SettingNET.Pfad = Allpl_PathProgramData & "\ETC\" & ProduktName & "." & ProgrammVersion.ToString
+                                SettingNET.Pfad = Allpl_PathProgramData & "\ETC\" & ProduktName & "." & ProgrammVersion
                             Else
-                                SettingNET.Pfad = Allpl_PathNet & "\STD\" & ProduktName & "." & ProgrammVersion.ToString
+                                SettingNET.Pfad = Allpl_PathNet & "\STD\" & ProduktName & "." & ProgrammVersion
                             End If
 
                             'für deinstall-Paket

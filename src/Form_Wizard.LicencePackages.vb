@@ -136,8 +136,7 @@ SplitNeu:
 
         If a1_LV.SelectedItems.Count = 0 Then Exit Sub
 
-        Dim nItem As ListViewItem = a1_LV.SelectedItems(0)
-        nItem.Selected = False
+        a1_LV.SelectedItems(0).Selected = False
 
     End Sub
 
@@ -146,8 +145,7 @@ SplitNeu:
         On Error Resume Next
         If a2_LV.SelectedItems.Count = 0 Then Exit Sub
 
-        Dim nItem As ListViewItem = a2_LV.SelectedItems(0)
-        nItem.Selected = False
+        a2_LV.SelectedItems(0).Selected = False
 
     End Sub
 
@@ -168,8 +166,7 @@ SplitNeu:
 
         If a3_LV.SelectedItems.Count = 0 Then Exit Sub
 
-        Dim nItem As ListViewItem = a3_LV.SelectedItems(0)
-        nItem.Selected = False
+        a3_LV.SelectedItems(0).Selected = False
 
     End Sub
 
@@ -179,9 +176,6 @@ SplitNeu:
     Private Sub a3_FolderFolder_MouseClick(sender As Object, e As MouseEventArgs)
         On Error Resume Next
 
-        Dim nControl As Control
-
-        nControl = sender
         If Directory.Exists(sender.tag.ToString) Then
             Process.Start(sender.tag.ToString)
         End If
@@ -414,8 +408,7 @@ SplitNeu:
         On Error Resume Next
 
         Dim nLV As ListViewEx = TryCast(sender, ListViewEx)
-        Dim loc As Point = e.Location
-        Dim hitTestInfo As ListViewHitTestInfo = nLV.HitTest(loc)
+        Dim hitTestInfo As ListViewHitTestInfo = nLV.HitTest(e.Location)
         Dim nItem As ListViewItem = hitTestInfo.Item
         If IsNothing(nItem) Then Exit Sub
 
@@ -521,11 +514,8 @@ SplitNeu:
         End If
 
         Dim web_ini As New INIunicode((PfadTmp & "\web.ini"))
-        Dim app_ini As New INIunicode((PfadTmp & "\xxx.ini"))
         Dim kun_ini As New INIunicode("")
 
-        Dim li_str As String = ""
-        Dim ze_str As String = ""
         Dim nm_str As String = ""
         Dim si_int As Integer = 0
         Dim ver_str As String = ""
@@ -541,7 +531,7 @@ SplitNeu:
         ' Group names are read from sections 0000 to 2900. An empty name means the group is
         ' skipped.
         For i = 0 To UBound(arr)
-            nm_str = web_ini.WertLesen(Format(i * 100, "0000").ToString, "Name", "", 1024).Trim
+            nm_str = web_ini.WertLesen(Format(i * 100, "0000"), "Name", "", 1024).Trim
             If nm_str <> "" Then
                 arr(i) = nm_str
             Else
@@ -575,33 +565,33 @@ SplitNeu:
                     ' Groups 0 to 19 take installed versions from the ProgramData ETC file. Groups
                     ' 20 to 29 take them from the Net STD file.
                     If i <= 19 Then
-                        kun_ini.Pfad = Allpl_PathProgramData & "\ETC\" & ProduktName & "." & ProgrammVersion.ToString
+                        kun_ini.Pfad = Allpl_PathProgramData & "\ETC\" & ProduktName & "." & ProgrammVersion
                     Else
-                        kun_ini.Pfad = Allpl_PathNet & "\STD\" & ProduktName & "." & ProgrammVersion.ToString
+                        kun_ini.Pfad = Allpl_PathNet & "\STD\" & ProduktName & "." & ProgrammVersion
                     End If
 
                     For j = 1 To 99
-                        nm_str = web_ini.WertLesen(Format(i * 100 + j, "0000").ToString, "Name", "", 1024).Trim
+                        nm_str = web_ini.WertLesen(Format(i * 100 + j, "0000"), "Name", "", 1024).Trim
                         If nm_str <> "" Then
-                            ver_str = web_ini.WertLesen(Format(i * 100 + j, "0000").ToString, "Version", "", 1024).Trim
+                            ver_str = web_ini.WertLesen(Format(i * 100 + j, "0000"), "Version", "", 1024).Trim
                             ver_dou = NumericToDouble(ver_str)
-                            lic_str = web_ini.WertLesen(Format(i * 100 + j, "0000").ToString, "License", "", 1024).Trim
+                            lic_str = web_ini.WertLesen(Format(i * 100 + j, "0000"), "License", "", 1024).Trim
                             ' Padding with commas lets the InStr check below match whole entries
                             ' only. For example, License "A,B" becomes ",,,A,B,,,", which contains
                             ' ",B," but not ",AB,". An empty LicInfo(0) searches for ",," and so
                             ' matches every package.
                             lic_str = "," & "," & "," & lic_str & "," & "," & ","
-                            If web_ini.WertLesen(Format(i * 100 + j, "0000").ToString, "LG", "", 1024).Trim.ToLower = "check" Then
+                            If web_ini.WertLesen(Format(i * 100 + j, "0000"), "LG", "", 1024).Trim.ToLower = "check" Then
                                 lg_prg_chk = True
                             Else
                                 lg_prg_chk = False
                             End If
-                            If web_ini.WertLesen(Format(i * 100 + j, "0000").ToString, "GAEB", "", 1024).Trim.ToLower = "check" Then
+                            If web_ini.WertLesen(Format(i * 100 + j, "0000"), "GAEB", "", 1024).Trim.ToLower = "check" Then
                                 lg_gaeb_chk = True
                             Else
                                 lg_gaeb_chk = False
                             End If
-                            app_ver_str = kun_ini.WertLesen(Format(i * 100 + j, "0000").ToString, "Version", "", 1024).Trim
+                            app_ver_str = kun_ini.WertLesen(Format(i * 100 + j, "0000"), "Version", "", 1024).Trim
                             app_ver_dou = NumericToDouble(app_ver_str)
                         Else
                             Continue For

@@ -17,7 +17,7 @@ Partial Public Class Form_Wizard
         Dim assemblyVersion As System.Reflection.AssemblyName = System.Reflection.Assembly.GetExecutingAssembly().GetName()
         Adr21.Text = assemblyVersion.Version.ToString
         ' Numeric form of the version for comparisons: 2.3.4 gives 2 + 0.3 + 0.04 = 2.34.
-        Adr21.Tag = CDbl(assemblyVersion.Version.Major + CDbl(assemblyVersion.Version.Minor / 10) + CDbl(assemblyVersion.Version.Build / 100))
+        Adr21.Tag = assemblyVersion.Version.Major + assemblyVersion.Version.Minor / 10 + assemblyVersion.Version.Build / 100
 
         ' auf Nemetschek Systems eingestellte Windowsregion
         If DezimalTrennZeichen = "" Then DezimalTrennZeichen = "."
@@ -26,7 +26,7 @@ Partial Public Class Form_Wizard
         Schriftgroesse = 1.0
         ' The preset 1.0 stays in place if Aufloesung raises, because the failing assignment is
         ' skipped. If it returns 120 the factor is 0.8, and a 9 point font becomes CInt(7.2) = 7.
-        Schriftgroesse = CDbl(96 / Aufloesung())
+        Schriftgroesse = 96 / Aufloesung()
 
         ' Minimum and maximum equal to the size lock the window at 720 x 560, and every position
         ' below is computed once from this fixed client area.
@@ -105,7 +105,7 @@ Partial Public Class Form_Wizard
         FormHeader.Left = 2
         FormHeader.Width = FormClose.Left - 2 - FormHeader.Left
         FormHeader.TextAlign = ContentAlignment.TopCenter
-        FormHeader.Text = "GalmeFen | BIM-EASY " & ProgrammVersion.ToString
+        FormHeader.Text = "GalmeFen | BIM-EASY " & ProgrammVersion
         Me.Text = FormHeader.Text
 
         Me.BackgroundImageLayout = ImageLayout.None

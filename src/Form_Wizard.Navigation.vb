@@ -24,11 +24,11 @@ Partial Public Class Form_Wizard
         einlesen = False
         ' Loops until the CAD program of this version is no longer running. Answering No ends the
         ' whole process.
-        While _AppRunning.IsAppRunning("Allplan_" & ProgrammVersion.ToString & ".exe", False, _AppRunning.eActionState.DoNothing, Allpl_Handle)
+        While _AppRunning.IsAppRunning("Allplan_" & ProgrammVersion & ".exe", False, _AppRunning.eActionState.DoNothing, Allpl_Handle)
             Visible = True
             If MsgBox(
-                    "Allplan " & ProgrammVersion.ToString & " ist gestartet!" & vbNewLine &
-                    "Bitte beenden Sie Allplan " & ProgrammVersion.ToString & "!" & vbNewLine & vbNewLine &
+                    "Allplan " & ProgrammVersion & " ist gestartet!" & vbNewLine &
+                    "Bitte beenden Sie Allplan " & ProgrammVersion & "!" & vbNewLine & vbNewLine &
                     "Erneut prüfen?", MsgBoxStyle.YesNo + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, ProgrammName) = MsgBoxResult.No Then
                 End
             End If
@@ -81,7 +81,7 @@ Partial Public Class Form_Wizard
                     Next
                 Next
                 If MsgBox(
-                        "Folgende Projekte sind in Allplan " & ProgrammVersion.ToString & " in Bearbeitung:" & PrjText & vbNewLine & vbNewLine &
+                        "Folgende Projekte sind in Allplan " & ProgrammVersion & " in Bearbeitung:" & PrjText & vbNewLine & vbNewLine &
                         "Wir empfehlen alle Allplan " & ProgrammVersion & " Versionen zu beenden." & vbNewLine &
                         "Fortfahren?", MsgBoxStyle.YesNo + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, ProgrammName) = MsgBoxResult.No Then
                     End
@@ -165,7 +165,7 @@ Partial Public Class Form_Wizard
         ' These keys have no percent signs, so the width is 32 instead of 30. Every value then
         ' starts at the same column: "Allpl_Version:" is 14 characters plus 19 spaces, and
         ' "%ProgrammVersion%:" is 18 plus 15, both 33.
-        txt = txt & "Allpl_Version:" & New String(" "c, 32 - "Allpl_Version".Length) & ProgrammVersion.ToString & vbCrLf &
+        txt = txt & "Allpl_Version:" & New String(" "c, 32 - "Allpl_Version".Length) & ProgrammVersion & vbCrLf &
             "Allpl_PathProgram:" & New String(" "c, 32 - "Allpl_PathProgram".Length) & Allpl_PathProgram & vbCrLf &
             "Allpl_PathProgramData:" & New String(" "c, 32 - "Allpl_PathProgramData".Length) & Allpl_PathProgramData & vbCrLf &
             "Allpl_PathNet:" & New String(" "c, 32 - "Allpl_PathNet".Length) & Allpl_PathNet & vbCrLf &
@@ -234,9 +234,9 @@ Partial Public Class Form_Wizard
         ' The dialog result is not checked. The current values are written however the dialog was
         ' closed.
         iniWindows.WertSchreiben("Settings", "ProxyType", ProxyType.ToString)
-        iniWindows.WertSchreiben("Settings", "ProxyHost", ProxyHost.ToString)
-        iniWindows.WertSchreiben("Settings", "ProxyPort", ProxyPort.ToString)
-        iniWindows.WertSchreiben("Settings", "ProxyUser", ProxyUser.ToString)
+        iniWindows.WertSchreiben("Settings", "ProxyHost", ProxyHost)
+        iniWindows.WertSchreiben("Settings", "ProxyPort", ProxyPort)
+        iniWindows.WertSchreiben("Settings", "ProxyUser", ProxyUser)
     End Sub
 
     Private Sub But_back_Click(sender As Object, e As EventArgs) Handles But_back.Click
@@ -452,7 +452,7 @@ Partial Public Class Form_Wizard
                     Dim prjProcess As Process = Process.Start(startInfo)
                     ' WaitForExit blocks the UI thread until prjtool finishes.
                     prjProcess.WaitForExit()
-                    Dim PrjZeilen As String() = Split(File.ReadAllText(PfadTmp & "\Prj.txt", System.Text.Encoding.Default).ToString, vbCrLf, , vbTextCompare)
+                    Dim PrjZeilen As String() = Split(File.ReadAllText(PfadTmp & "\Prj.txt", System.Text.Encoding.Default), vbCrLf, , vbTextCompare)
                     ' An empty first line from -getpath means the project is unknown, so it is
                     ' created under this machine name.
                     If PrjZeilen(0).Trim = "" Then

@@ -597,7 +597,6 @@ errorhandler:
         nValues.Clear()
         On Error GoTo errorhandler
         Dim RegKey As RegistryKey
-        Dim objValue As String
         If Not DoesKeyExist(lngrootkey, strKey) Then
             QueryAllValues = False
         Else
@@ -622,7 +621,6 @@ errorhandler:
         Dim strErrDescrip As String = Err.Description
         On Error Resume Next
         'Close the key just in case it was opened Or at least tried to be opened
-        objValue = Nothing
         If Not RegKey Is Nothing Then
             RegKey.Close()
             RegKey = Nothing

@@ -365,10 +365,10 @@ Module Modul_AllplanPfade
                             ' Share names are compared trimmed and case-insensitive. If no share
                             ' matches, nAllpl_PathNet keeps its earlier value and
                             ' nAllpl_WorkgroupCheckedOut is not set.
-                            If objService.Name.ToString.Trim.ToLower = pPathParts(1).ToString.Trim.ToLower Then
+                            If objService.Name.ToString.Trim.ToLower = pPathParts(1).Trim.ToLower Then
                                 nAllpl_PathNet = objService.Path.ToString
                                 For ix = 2 to UBound (pPathParts)
-                                    nAllpl_PathNet = nAllpl_PathNet & "\" & pPathParts(ix).ToString.Trim
+                                    nAllpl_PathNet = nAllpl_PathNet & "\" & pPathParts(ix).Trim
                                 Next
                                 ' This flag is only ever set to True here. The caller's value is
                                 ' kept otherwise.

@@ -27,12 +27,10 @@ Module ZipServer
         ' This handler is called only when the common language  
         '   runtime tries to bind to the assembly and fails. 
 
-        Dim MissingAssemblyName As String = args.Name
-
         ' If the binding failed because of ICSharpCode.SharpZipLib.dll 
         '   load it from the temporary or the system folder. 
 
-        If MissingAssemblyName.StartsWith("ICSharpCode") Then
+        If args.Name.StartsWith("ICSharpCode") Then
 
             If IO.File.Exists(PfadTmp & "\ICSharpCode.SharpZipLib.dll") Then
                 Return System.Reflection.Assembly.LoadFile(PfadTmp & "\ICSharpCode.SharpZipLib.dll")
@@ -83,8 +81,6 @@ Module ZipServer
                     ' Ignore directories 
                     Continue For
                 End If
-                Dim entryFileName As String = entry.Name
-
                 ' 4K is optimum 
 
                 Dim buffer As Byte() = New Byte(4095) {}
@@ -256,10 +252,8 @@ Module ZipServer
                     ' Ignore directories 
                     Continue For
                 End If
-                Dim entryFileName As String = entry.Name
-
                 ReDim Preserve theFiles(UBound(theFiles) + 1)
-                theFiles(UBound(theFiles)) = entryFileName
+                theFiles(UBound(theFiles)) = entry.Name
 
             Next 'entry
 
@@ -308,8 +302,6 @@ Module ZipServer
             Dim entry As ICSharpCode.SharpZipLib.Zip.ZipEntry = icsource.GetEntry(nFile)
 
             If entry Is Nothing Then Exit Function
-
-            Dim entryFileName As String = entry.Name
 
             ' 4K is optimum 
 
@@ -380,8 +372,6 @@ Module ZipServer
             Dim entry As ICSharpCode.SharpZipLib.Zip.ZipEntry = icsource.GetEntry(nFile)
 
             If entry Is Nothing Then Exit Function
-
-            Dim entryFileName As String = entry.Name
 
             ' 4K is optimum 
 

@@ -347,10 +347,9 @@ Module sFTPServer
         ' or one without a tag never aborts.
         On Error Resume Next
         If Not IsNothing(ProgressDetail) Then
-            Dim nPercentDone As Integer = args.PercentDone
             ' Scales the percentage to the bar. For example, maximumValue 1000 at 40% gives 400;
             ' with 250 at 33%, 82.5 becomes 82 when stored as Long.
-            nValue = (ProgressDetail.maximumValue / 100) * nPercentDone
+            nValue = (ProgressDetail.maximumValue / 100) * args.PercentDone
             ProgressDetail.AddValue(nValue)
             If Not IsNothing(ProgressAll) Then
                 ProgressAll.Tag = ProgressAllValue + nValue
