@@ -277,7 +277,7 @@ Partial Public Class Form_Wizard
                                         If Not tmpBasis = "" Then
                                             'Spezialcheck Allplan
 
-                                            'Sammeln, welche Pläne geändert wurden
+                                            'Allplan-Projekte aus prj\ erfassen und fehlende mit prjtool anlegen
                                             AllplanCheck(tmpOrdner, tmpSplit, AllplanProjekte)
 
                                             Dim x_Replace As Array = ReplacePath(ZipPfad, tmpOrdner, tmpBasis, True)

@@ -113,7 +113,7 @@ SplitNeu:
     End Function
 
     ''' <summary>
-    ''' Makes sure there is exactly one trailing slash, so file names can be appended. For example,
+    ''' Makes sure the folder ends with a slash, so file names can be appended. For example,
     ''' "upd" becomes "upd/" and "upd/" is left as it is.
     ''' </summary>
     Private Function sFTPdir() As String
@@ -173,7 +173,7 @@ SplitNeu:
     ''' <summary>
     ''' The sender's Tag holds a folder path. It is opened only if that folder exists.
     ''' </summary>
-    Private Sub a3_FolderFolder_MouseClick(sender As Object, e As MouseEventArgs)
+    Private Sub a3_Folder_MouseClick(sender As Object, e As MouseEventArgs)
         On Error Resume Next
 
         If Directory.Exists(sender.tag.ToString) Then

@@ -12,7 +12,7 @@ Partial Public Class Form_Wizard
         ' The extra 2 pixels are added to the system scroll bar width and later taken off the last
         ' list column so a vertical scroll bar does not push the rows into a horizontal one; with
         ' a 17 pixel bar this is 19.
-        Dim ScrollWidht As Integer = SystemInformation.VerticalScrollBarWidth + 2
+        Dim ScrollWidth As Integer = SystemInformation.VerticalScrollBarWidth + 2
 
         Dim assemblyVersion As System.Reflection.AssemblyName = System.Reflection.Assembly.GetExecutingAssembly().GetName()
         Adr21.Text = assemblyVersion.Version.ToString
@@ -24,8 +24,8 @@ Partial Public Class Form_Wizard
 
         ' Skalierung
         Schriftgroesse = 1.0
-        ' The preset 1.0 stays in place if Aufloesung raises, because the failing assignment is
-        ' skipped. If it returns 120 the factor is 0.8, and a 9 point font becomes CInt(7.2) = 7.
+        ' Aufloesung returns 0 when the DPI cannot be read, and 96 / 0 then gives Infinity instead
+        ' of the preset 1.0. If it returns 120 the factor is 0.8, and a 9 point font becomes CInt(7.2) = 7.
         Schriftgroesse = 96 / Aufloesung()
 
         ' Minimum and maximum equal to the size lock the window at 720 x 560, and every position
@@ -43,7 +43,7 @@ Partial Public Class Form_Wizard
 
         Me.BackColor = Color.White
 
-        ' Moved far above the client area, so the button stays on the form but is never seen.
+        ' Moved far above the client area, so the focus text box stays on the form but is never seen.
         But_Fokus.Top = -1000
 
         ' Fonts are only replaced when the scale differs from 1.0; otherwise the designer fonts
@@ -158,7 +158,7 @@ Partial Public Class Form_Wizard
 
         ' TextToArray below wraps the text to this column's width, so the column has to exist
         ' before the text is split.
-        a1_LV.Columns.Add("Item", a1_LV.Width - ScrollWidht, HorizontalAlignment.Left)
+        a1_LV.Columns.Add("Item", a1_LV.Width - ScrollWidth, HorizontalAlignment.Left)
 
         With a1_LV
 
@@ -210,7 +210,7 @@ Partial Public Class Form_Wizard
         a2_LV.Height = a2_LicFalse.Top - Rahmen - Rahmen - a2_LV.Top
         a2_Linie.Top = a2_LV.Top + a2_LV.Height
 
-        a2_LV.Columns.Add("Item", a2_LV.Width - ScrollWidht, HorizontalAlignment.Left)
+        a2_LV.Columns.Add("Item", a2_LV.Width - ScrollWidth, HorizontalAlignment.Left)
 
         With a2_LV
 
@@ -258,9 +258,9 @@ Partial Public Class Form_Wizard
         a3_LV.Columns.Add("Beschreibung", 200, HorizontalAlignment.Left)
         a3_LV.Columns.Add("Icon", 16, HorizontalAlignment.Left)
         ' The path column takes the remaining width. The 200 and 16 pixel columns, one pixel per
-        ' column and the scroll allowance are subtracted: with a width of 500 and ScrollWidht 19
-        ' this is 500 - 200 - 16 - 3 - 19 = 262.
-        a3_LV.Columns.Add("Pfad", a3_LV.Width - a3_LV.Columns(0).Width - a3_LV.Columns(1).Width - a3_LV.Columns.Count - ScrollWidht, HorizontalAlignment.Left)
+        ' column already added and the scroll allowance are subtracted: with a width of 500 and
+        ' ScrollWidth 19 this is 500 - 200 - 16 - 2 - 19 = 263.
+        a3_LV.Columns.Add("Pfad", a3_LV.Width - a3_LV.Columns(0).Width - a3_LV.Columns(1).Width - a3_LV.Columns.Count - ScrollWidth, HorizontalAlignment.Left)
 
         Dim ItemGroupAllplan As New ListViewGroup("Nemetschek Allplan (" & Allpl_Version & ")", HorizontalAlignment.Left) With {.Name = "Allplan"}
         Dim ItemGroupLG As New ListViewGroup("syrora ListenGenerator | AttributEditor", HorizontalAlignment.Left) With {.Name = "LG"}
@@ -302,7 +302,7 @@ Partial Public Class Form_Wizard
         ' The last two arguments follow the icon column (1) and the item's position in a3_LV (z01
         ' is 0 ... z09 is 8). Inserting or moving a row above shifts these hard-coded positions.
         a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 0)
-        AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+        AddHandler OrdnerIcon.MouseClick, AddressOf a3_Folder_MouseClick
         ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
 
         '----------------------------------------------------- a3_Pan Datenordner
@@ -325,7 +325,7 @@ Partial Public Class Form_Wizard
         OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
         OrdnerIcon.Image = My.Resources.Res_Icons.dir1
         a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 1)
-        AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+        AddHandler OrdnerIcon.MouseClick, AddressOf a3_Folder_MouseClick
         ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
 
         '----------------------------------------------------- a3_Pan Ablageordner
@@ -349,7 +349,7 @@ Partial Public Class Form_Wizard
         OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
         OrdnerIcon.Image = My.Resources.Res_Icons.dir1
         a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 2)
-        AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+        AddHandler OrdnerIcon.MouseClick, AddressOf a3_Folder_MouseClick
         ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
 
         '----------------------------------------------------- a3_Pan Workgroupmanager
@@ -380,7 +380,7 @@ Partial Public Class Form_Wizard
         End With
         a3_LV.Items.Add(Item)
 
-        '----------------------------------------------------- a3_Pan LG
+        '----------------------------------------------------- a3_Pan Leerzeile
 
         Item = New ListViewItem
         ' Empty spacer row that ends the Allplan group.
@@ -417,7 +417,7 @@ Partial Public Class Form_Wizard
             OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
             OrdnerIcon.Image = My.Resources.Res_Icons.dir1
             a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 5)
-            AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+            AddHandler OrdnerIcon.MouseClick, AddressOf a3_Folder_MouseClick
             ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
         End If
 
@@ -443,7 +443,7 @@ Partial Public Class Form_Wizard
             OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
             OrdnerIcon.Image = My.Resources.Res_Icons.dir1
             a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 6)
-            AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+            AddHandler OrdnerIcon.MouseClick, AddressOf a3_Folder_MouseClick
             ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
         End If
 
@@ -469,7 +469,7 @@ Partial Public Class Form_Wizard
             OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
             OrdnerIcon.Image = My.Resources.Res_Icons.dir1
             a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 7)
-            AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+            AddHandler OrdnerIcon.MouseClick, AddressOf a3_Folder_MouseClick
             ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
         End If
 
@@ -495,7 +495,7 @@ Partial Public Class Form_Wizard
             OrdnerIcon = New PictureBox With {.Tag = SubPfad.Tag}
             OrdnerIcon.Image = My.Resources.Res_Icons.dir1
             a3_LV.AddEmbeddedControl(OrdnerIcon, 1, 8)
-            AddHandler OrdnerIcon.MouseClick, AddressOf a3_FolderFolder_MouseClick
+            AddHandler OrdnerIcon.MouseClick, AddressOf a3_Folder_MouseClick
             ToolTip1.SetToolTip(OrdnerIcon, SubPfad.Tag.ToString)
         End If
 
@@ -753,7 +753,7 @@ Partial Public Class Form_Wizard
         A5_error.Columns.Add("Item", 120, HorizontalAlignment.Left)
         ' The File column takes the rest of the width, after the 120 pixel column, one pixel per
         ' column and the scroll allowance.
-        A5_error.Columns.Add("File", A5_error.Width - A5_error.Columns(0).Width - A5_error.Columns.Count - ScrollWidht, HorizontalAlignment.Left)
+        A5_error.Columns.Add("File", A5_error.Width - A5_error.Columns(0).Width - A5_error.Columns.Count - ScrollWidth, HorizontalAlignment.Left)
 
         ' Both copy bars start at 0 with a maximum of 100, i.e. in percent.
         a5_Main.Reset()
@@ -784,7 +784,7 @@ Partial Public Class Form_Wizard
 
         a6_LV.Height = a6_Pan.Height - a6_LV.Top
 
-        a6_LV.Columns.Add("Item", a6_LV.Width - ScrollWidht, HorizontalAlignment.Left)
+        a6_LV.Columns.Add("Item", a6_LV.Width - ScrollWidth, HorizontalAlignment.Left)
 
         With a6_LV
 

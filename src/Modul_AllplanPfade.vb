@@ -26,8 +26,8 @@ Module Modul_AllplanPfade
     ''' <param name="nAllpl_PathData">Dateipfad. Im bewussten ANSI format zurückgegeben.</param>
     ''' <param name="nAllpl_PathUser">Dateipfad. Im bewussten ANSI format zurückgegeben.</param>
     ''' <param name="nAllpl_PathPrjDat">Ist der Speicherort der erste Projektdatei <BR/><BR/>
-    ''' Im nicht-Workgrouo Fall: Pfad zu den Projekten. Beispiel: nAllpl_PathPrjDat = nAllpl_PathNet & "\PRJ\Net"<BR/><BR/>
-    ''' Im Workgroup Fall: Pfad zum Project - Master. Beispiel: nAllpl_PathPrjDat = joinAllplan1_PathNet & "\Net"</param>
+    ''' Im nicht-Workgrouo Fall: Pfad zu den Projekten. Beispiel: nAllpl_PathPrjDat = nAllpl_PathNet & "\Prj"<BR/><BR/>
+    ''' Im Workgroup Fall: Pfad zum Project - Master. Beispiel: nAllpl_PathPrjDat = nAllpl_PathNet & "\Net"</param>
     ''' <param name="nAllpl_64isBit">64 Bit?</param>
     ''' <param name="nAllpl_Admin">Im Fehlerfall wird Admin auf FALSE gesetzt. Der wert sollte dann beim Aufruf der Funktion voreingestellt auf True gesetzt werden</param>
     ''' <param name="nAllpl_Workgroup">Im Fehlerfall wird Workgroup auf FALSE gesetzt. Der wert sollte dann beim Aufruf der Funktion voreingestellt auf True gesetzt werden</param>
@@ -143,7 +143,7 @@ Module Modul_AllplanPfade
 
             End If
 
-            ' HKEY_LOCAL_MACHINE\software\Nemetschek\Allplan\2023\InstallTrace
+            ' HKEY_LOCAL_MACHINE\software\Nemetschek\Allplan\2023.0\InstallTrace
             ' NETMANAGER -> "off" oder "on"
             '---------------------------------------------------------------------
             ' Workgroup
@@ -475,7 +475,7 @@ Module Modul_AllplanPfade
                                 End If
                             Next
 
-                            ' Check User - Es wird die letzte ACTIV eingetragene UserID übertragen
+                            ' Check User - Es wird die erste ACTIV eingetragene UserID übertragen
                             If nReadUsr = True Then
                                 pDATA = AllplanUserListeCoded(nRegVersion, nAllpl_PathProgram, nAllpl_PathPrjDat, True, nTempDirForBatches)
                                 ' Once the user list is read, admin must be granted by field 2
