@@ -104,7 +104,7 @@ Public Class CadTests
     End Sub
 
     <Fact>
-    Public Sub J1_VerwaisteSperrdateienWerdenOhneWarnungEntfernt()
+    Public Sub VerwaisteSperrdateienWerdenOhneWarnungEntfernt()
         Neu()
         Dim Sperren As String() = {Path.Combine(Cad, "Net/Prj/N0001.lck"), Path.Combine(Cad, "Net/Prj/0002.lck")}
         For Each s As String In Sperren
@@ -124,7 +124,7 @@ Public Class CadTests
     End Sub
 
     <Fact>
-    Public Sub J1_J7_AusgecheckterRechnerWirdGemeldet()
+    Public Sub AusgecheckterRechnerWirdGemeldet()
         Neu()
         Allpl_Workgroup = True : Allpl_WorkgroupCheckedOut = True
         Dim w As Form_Wizard = Nothing
@@ -139,7 +139,7 @@ Public Class CadTests
     End Sub
 
     <Fact>
-    Public Sub J7_Seite3ZeigtOrdnerMitSymbolenUndWebKnopf()
+    Public Sub Seite3ZeigtOrdnerMitSymbolenUndWebKnopf()
         Neu()
         Allpl_PathNet &= "\ein\sehr\langer\Unterordner\der\nicht\in\die\Spalte\der\Seite\passt\Net"
         LG_PRG = "" : LG_DATA = "" : LG_AE = "" : LG_GAEB = ""
@@ -168,7 +168,7 @@ Public Class CadTests
     End Sub
 
     <Fact>
-    Public Sub J8_FalscheOderLeereEingabeWirdAbgelehnt()
+    Public Sub FalscheOderLeereEingabeWirdAbgelehnt()
         Neu()
         ' A serial with an empty code: no entry can match it.
         LicStrings.Add("S-100", vbTab & "K1000")
@@ -206,7 +206,7 @@ Public Class CadTests
     End Sub
 
     <Fact>
-    Public Sub J13_FirmennameSchreibtEinstellungsbericht()
+    Public Sub FirmennameSchreibtEinstellungsbericht()
         Neu()
         Dim w As Form_Wizard = WizardZeigen()
         Try

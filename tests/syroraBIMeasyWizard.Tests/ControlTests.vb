@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 3: the controls over the lists' cells (ListViewEmbeddedControls.ListViewEx) and the
+''' The controls over the lists' cells (ListViewEmbeddedControls.ListViewEx) and the
 ''' package toggle on page 4 that rests on them.
 ''' </summary>
 Public Class ControlTests
@@ -82,7 +82,7 @@ Public Class ControlTests
     End Sub
 
     <Fact>
-    Public Sub J9_KlickSchaltetPaketUmUndUebergehtGesperrte()
+    Public Sub KlickSchaltetPaketUmUndUebergehtGesperrte()
         Dim w As Form_Wizard = Seite4("akt_of", "lic_of", "pas_of")
         Try
             Klick(w, 0)

@@ -34,7 +34,7 @@ Public Class InstallTests
     End Function
 
     <Fact>
-    Public Sub J11_InstallationKopiertPaketeLoeschtDelTxtUndSchreibtVersion()
+    Public Sub InstallationKopiertPaketeLoeschtDelTxtUndSchreibtVersion()
         Dim w As Form_Wizard = Seite4("K1000", "web0101", "web2102")
         Try
             Dim Etc As String = Allpl_PathProgramData & "/ETC/BIMeasy/"
@@ -58,7 +58,7 @@ Public Class InstallTests
     End Sub
 
     <Fact>
-    Public Sub J11_StdVorlageWirdInPs000000EingetragenUndBeimUpdateNichtDoppelt()
+    Public Sub StdVorlageWirdInPs000000EingetragenUndBeimUpdateNichtDoppelt()
         Dim w As Form_Wizard = Seite4("K1000", "web0102")
         Try
             Dim Deu As String = Allpl_PathNet & "/Std/ps000000.deu"
@@ -74,7 +74,7 @@ Public Class InstallTests
     End Sub
 
     <Fact>
-    Public Sub J11_PrjEintragLegtProjektUeberPrjtoolAn()
+    Public Sub PrjEintragLegtProjektUeberPrjtoolAn()
         Dim w As Form_Wizard = Seite4("K2000", "web2101")
         Try
             Assert.Empty(Installieren(w))
@@ -88,7 +88,7 @@ Public Class InstallTests
     End Sub
 
     <Fact>
-    Public Sub J11_NichtGeschriebeneDateienStehenInDerFehlerliste()
+    Public Sub NichtGeschriebeneDateienStehenInDerFehlerliste()
         Dim w As Form_Wizard = Seite4("K1000", "web0101")
         Dim Etc As String = Allpl_PathProgramData & "/ETC/BIMeasy"
         Try
@@ -107,7 +107,7 @@ Public Class InstallTests
     End Sub
 
     <Fact>
-    Public Sub J11_StoppHaeltZwischenDenDateienUndBietetKopierenWiederAn()
+    Public Sub StoppHaeltZwischenDenDateienUndBietetKopierenWiederAn()
         Dim w As Form_Wizard = Seite4("K1000", "web2102")
         Try
             ' Stop is clicked while the package's first file (etc/BIMeasy/versteckt.txt) is copied.
@@ -125,7 +125,7 @@ Public Class InstallTests
     End Sub
 
     <Fact>
-    Public Sub J11_ZipCheckErkenntAbgebrochenenDownload()
+    Public Sub ZipCheckErkenntAbgebrochenenDownload()
         Dim tmp As String = Neu()
         Dim Heil As String = Path.Combine(tmp, "web0101.zip"), Kaputt As String = Path.Combine(tmp, "web0102.zip")
         File.Copy("/home/bimeasy/web/web0101.zip", Heil)
@@ -151,7 +151,7 @@ Public Class InstallTests
     End Sub
 
     <Fact>
-    Public Sub J12_Seite6ZeigtAbschiedstextUndEndeSchliesst()
+    Public Sub Seite6ZeigtAbschiedstextUndEndeSchliesst()
         Neu()
         LicOK = True : LicInfo(0) = "K1000"
         Dim w As Form_Wizard = WizardZeigen()

@@ -1,10 +1,10 @@
 ''' <summary>
-''' Issue 7 (J14): members the program offers with no caller yet, called as a caller would.
+''' Members the program offers with no caller yet, called as a caller would.
 ''' </summary>
 Public Class OfferedCodeTests
 
     <Fact>
-    Public Sub J14_MakeShortcutNurFuerVorhandenesZiel()
+    Public Sub MakeShortcutNurFuerVorhandenesZiel()
         Dim tmp As String = Neu()
         Dim Ziel As String = Path.Combine(tmp, "prg", "tool.exe")
         Directory.CreateDirectory(Path.GetDirectoryName(Ziel))
@@ -23,7 +23,7 @@ Public Class OfferedCodeTests
     End Sub
 
     <Fact>
-    Public Sub J14_ZipCreateArchivGibtZipExtractOhneAusbrechendenEintrag()
+    Public Sub ZipCreateArchivGibtZipExtractOhneAusbrechendenEintrag()
         Dim tmp As String = Neu()
         Dim Quelle As String = Path.Combine(tmp, "quelle")
         Directory.CreateDirectory(Path.Combine(Quelle, "org"))
@@ -46,7 +46,7 @@ Public Class OfferedCodeTests
     End Sub
 
     <Fact>
-    Public Sub J14_INIRegistrySchreibtLiestListetUndLoescht()
+    Public Sub INIRegistrySchreibtLiestListetUndLoescht()
         ' HKLM lies in the run folder (MONO_REGISTRY_PATH, set by tests/run.sh).
         Dim Reg As New INIRegistry
         Dim HKLM As INIRegistry.ERegistryPossibleRoots = INIRegistry.ERegistryPossibleRoots.HKEY_LOCAL_MACHINE

@@ -16,6 +16,7 @@ Public Class ServerTests
         Dim Stand As New INIunicode(Etc)
         Stand.WertSchreiben("0101", "Version", "1.1")
         Stand.WertSchreiben("0102", "Version", "2.05")
+        File.Delete(Allpl_PathNet & "/STD/" & ProduktName & "." & ProgrammVersion)
         Dim w As Form_Wizard = WizardZeigen()
         FeldSetzen(w, "TabNr", 3)
         nMeldungen = MitMeldungen(Sub() w.But_fore.PerformClick())
@@ -38,7 +39,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub J4_ProxyWirdBeimSchliessenGespeichertUndBeimStartGelesen()
+    Public Sub ProxyWirdBeimSchliessenGespeichertUndBeimStartGelesen()
         Neu()
         Dim w As Form_Wizard = WizardZeigen()
         Dim t As New Timer With {.Interval = 200}
@@ -73,7 +74,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub J5_TestenMeldetErfolgWennWebIniKommt()
+    Public Sub TestenMeldetErfolgWennWebIniKommt()
         Neu()
         Chilkat.SFtp.Unlocked = True
         Using p As New Form_Proxy
@@ -84,7 +85,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub J5_TestenGesperrtOderFalschesPasswortMeldetFehlerMitProtokoll()
+    Public Sub TestenGesperrtOderFalschesPasswortMeldetFehlerMitProtokoll()
         Neu()
         Using p As New Form_Proxy
             p.Show()
@@ -105,7 +106,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub J6_SeiteZweiVerlassenOhneLizenzlisteLehntAb()
+    Public Sub SeiteZweiVerlassenOhneLizenzlisteLehntAb()
         Neu()
         Chilkat.SFtp.Unlocked = True
         Dim w As Form_Wizard = WizardZeigen()
@@ -122,7 +123,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub J9_PaketlisteMitGruppenVersionenSymbolenGroessenUndSumme()
+    Public Sub PaketlisteMitGruppenVersionenSymbolenGroessenUndSumme()
         Neu()
         Dim m As List(Of String) = Nothing
         Dim w As Form_Wizard = Seite4("K1000", "", m)
@@ -153,7 +154,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub J9_SymboleFolgenLizenznehmerUndListenprogramm()
+    Public Sub SymboleFolgenLizenznehmerUndListenprogramm()
         Neu()
         Dim m As List(Of String) = Nothing
         Dim w As Form_Wizard = Seite4("K2000", "/lg", m)
@@ -165,7 +166,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub J9_MinUeberDerSetupVersionLehntPaketeAb()
+    Public Sub MinUeberDerSetupVersionLehntPaketeAb()
         Neu()
         Dim Ordner As String = "/home/bimeasy/min-" & Guid.NewGuid.ToString("N")
         Directory.CreateDirectory(Ordner)
@@ -188,7 +189,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub J9_OhneWebIniAufDemServerKeineListe()
+    Public Sub OhneWebIniAufDemServerKeineListe()
         Neu()
         sFTPfolder = "fehlt"
         Dim m As List(Of String) = Nothing
@@ -202,7 +203,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub J10_DownloadMitFortschrittKommtByteGenauAn()
+    Public Sub DownloadMitFortschrittKommtByteGenauAn()
         Neu()
         Dim m As List(Of String) = Nothing
         Dim w As Form_Wizard = Seite4("K1000", "", m)
@@ -232,7 +233,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub J10_AbbrechenStopptDownloadUndLoeschtTeildatei()
+    Public Sub AbbrechenStopptDownloadUndLoeschtTeildatei()
         Neu()
         Dim m As List(Of String) = Nothing
         Dim w As Form_Wizard = Seite4("K1000", "", m)

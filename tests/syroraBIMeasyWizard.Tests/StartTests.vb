@@ -1,7 +1,7 @@
 Public Class StartTests
 
     <Fact>
-    Public Sub J1_J2_StartOeffnetSeite1MitWillkommenstext()
+    Public Sub StartOeffnetSeite1MitWillkommenstext()
         Neu()
         Dim w As Form_Wizard = WizardZeigen()
         Try
@@ -34,7 +34,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub J3_LizenzbedingungenSchaltenWeiter()
+    Public Sub LizenzbedingungenSchaltenWeiter()
         Neu()
         Dim w As Form_Wizard = WizardZeigen()
         Try
