@@ -63,7 +63,5 @@ Partial Public Class Form_Wizard
         MyBase.OnShown(e)
         ShownLaeuft = False
     End Sub
-#Region "Windows Form Designer generated code"
-#End Region
 
 End Class

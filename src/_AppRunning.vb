@@ -2,7 +2,7 @@ Module _AppRunning
     '######## PRÜFT, OB DER VORGANG BEREITS LÄUFT ######################
     '## Startdatei muss mit Dateinamen (inkl. Endung) übergeben werden.
     '## der eigene Prozess wird natürlich auch gefunden!!!
-    ' NUR *NUR PRÜFEN*
+    ' Mit nAction wird der gefundene Prozess auch aktiviert, geschlossen oder beendet.
     Public Function IsAppRunning(sFilename As String,
                              Optional bCompareFullPath As Boolean = False,
                              Optional ByVal nAction As eActionState = eActionState.DoNothing,
