@@ -7,10 +7,6 @@ Public Class InstallTests
     ''' </summary>
     Private Function Seite4(ByVal nKunde As String, ParamArray nPakete() As String) As Form_Wizard
         Neu()
-        For Each d As String In {Allpl_PathProgramData & "/ETC/BIMeasy", Allpl_PathNet & "/STD/BIMeasy"}
-            If Directory.Exists(d) Then Directory.Delete(d, True)
-            File.Delete(d & ".2024")
-        Next
         For Each p As String In nPakete
             File.Copy("/home/bimeasy/web/" & p & ".zip", Path.Combine(PfadTmp, p & ".zip"))
         Next

@@ -16,7 +16,6 @@ Public Class ServerTests
         Dim Stand As New INIunicode(Etc)
         Stand.WertSchreiben("0101", "Version", "1.1")
         Stand.WertSchreiben("0102", "Version", "2.05")
-        File.Delete(Allpl_PathNet & "/STD/" & ProduktName & "." & ProgrammVersion)
         Dim w As Form_Wizard = WizardZeigen()
         FeldSetzen(w, "TabNr", 3)
         nMeldungen = MitMeldungen(Sub() w.But_fore.PerformClick())

@@ -10,7 +10,8 @@ Module Umgebung
 
     ''' <summary>
     ''' Points the globals at a new temporary folder and settings file and at the server stand-in,
-    ''' and reads the CAD stand-in's folders as Sub Main does. Returns the temporary folder.
+    ''' and reads the CAD stand-in's folders as Sub Main does, with no package installed in them.
+    ''' Returns the temporary folder.
     ''' </summary>
     Public Function Neu() As String
         Dim tmp As String = Path.Combine(Path.GetTempPath(), "bimeasy-test-" & Guid.NewGuid.ToString("N"))
@@ -23,6 +24,10 @@ Module Umgebung
         For i As Integer = 0 To UBound(LicInfo) : LicInfo(i) = "" : Next
         Chilkat.SFtp.Unlocked = False
         PfadeLesen()
+        For Each d As String In {Allpl_PathProgramData & "/ETC/" & ProduktName, Allpl_PathNet & "/STD/" & ProduktName}
+            If Directory.Exists(d) Then Directory.Delete(d, True)
+            File.Delete(d & "." & ProgrammVersion)
+        Next
         Return tmp
     End Function
 
